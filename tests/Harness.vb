@@ -37,12 +37,8 @@ Friend Module Harness
         Return BitConverter.ToSingle(data, offset)
     End Function
 
-    Function S(ByVal data() As Byte, ByVal offset As Integer) As Short
+    Function S(ByVal data() As Byte, ByVal offset As Integer) As Integer
         Return BitConverter.ToInt16(data, offset)
-    End Function
-
-    Function D(ByVal data() As Byte, ByVal offset As Integer) As Double
-        Return BitConverter.ToDouble(data, offset)
     End Function
 
     ''' <summary>
