@@ -231,9 +231,7 @@ Public Class CBeam
 
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
-                    ' This compares tagname, not reader.Name, so the flag clears only if no other
-                    ' element opened after X形配筋.
-                    If tagname = "X形配筋" Then
+                    If reader.Name = "X形配筋" Then
                         x_flg = 0
 
                     ElseIf reader.Name = "Place" Then

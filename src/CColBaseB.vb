@@ -135,7 +135,7 @@ Public Class CColBaseB
                             Case "主筋"
                                 If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, LOAD_IND, dati1(i_dir * 6), bar_d, opt(6))
                             Case "HOOP"
-                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, LOAD_IND, m_no, opt(7), dati1(2))
+                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, LOAD_IND, m_no, opt(7), dati1(i_dir * 6 + 2))
                             Case "鉄骨"
                                 If i_dir <> -1 And itm_str <> "" Then
                                     get_stl_memb(itm_str, m_no, bar_d, p_dat, 0)

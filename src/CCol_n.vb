@@ -350,7 +350,7 @@ Public Class CCol_n
             datf1(i) = 0!
         Next i
 
-        For i = 0 To 2
+        For i = 0 To MAX_SHAPE
             datf2(i) = 0!
         Next i
 

@@ -353,5 +353,6 @@ Public Class CWallSR
         For ndx = 0 To Rnmax
             resf(ndx) = 0.0
         Next
+        title = ""
     End Sub
 End Class

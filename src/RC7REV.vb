@@ -338,7 +338,7 @@ Public Class CBase_s
 			resf(i) = 0
 		Next
 
-		For i = 0 To 4
+		For i = 0 To 5
 			addi(i) = 0
 		Next
 
