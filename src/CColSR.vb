@@ -267,9 +267,7 @@ Public Class CColSR
                             End If
                         Case "n"
                             If child <> -1 Then
-                                ' Shared by both directions, so a later "n" inside either Place
-                                ' overwrites an earlier one.
-                                datf1(30) = str_to_float(tmpval)
+                                datf1(12 + child * Dn1) = str_to_float(tmpval)
                             End If
                         Case "コンクリート材料"
                             Call get_concrete_data(tmpval, opt(8), datf1(28))

@@ -22,6 +22,15 @@ Public Class CarryOverTests
     End Sub
 
     <Fact>
+    Public Sub SrcColumnNStaysInItsPlace()
+        Dim b() As Byte = Run(".P02", <Data><Record><Name>C1</Name>
+                                          <Place Name="X"><n>1.5</n></Place>
+                                          <Place Name="Y"><n>3</n></Place></Record></Data>)
+
+        Assert.Equal(New Single() {1.5, 3}, {F(b, 139), F(b, 195)})
+    End Sub
+
+    <Fact>
     Public Sub SteelColumnSizesAreClearedForTheNextRecord()
         Dim b() As Byte = Run(".S07", <Data><Record><Name>S1</Name><Place Name="X"><部材>H-400x200x8x13</部材></Place></Record>
                                           <Record><Name>S2</Name></Record></Data>)
