@@ -26,8 +26,8 @@ Module ToChart
             'Convert data
             XmlFileName = InpPath + "ToChart.Xml"
             ' Command() returns the whole argument string, so a path containing spaces is taken as
-            ' a single path and is not split.
-            DataPath = Command()
+            ' a single path and is not split. The quotes around such a path are dropped.
+            DataPath = Command().Trim(Chr(34))
         End If
 
         ' Application.Exit does not end this method, so Exit Sub is needed to stop before ReadXml
