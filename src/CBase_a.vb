@@ -39,6 +39,7 @@ Public Class CBase_a
             Loop
         Catch ex As Exception
             counter = 0
+            FileClose(1)
         End Try
         reader.Close()
         Return counter
@@ -110,8 +111,10 @@ Public Class CBase_a
                     End If
                 End If
             Loop
+        Catch ex As System.Xml.XmlException
+            Throw
         Catch ex As Exception
-            ' A record is counted only when its closing Record tag is reached; truncated input
+            ' A record is counted only when its closing Record tag is reached; any other error
             ' returns 0.
             Return 0
         End Try

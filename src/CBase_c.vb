@@ -73,6 +73,7 @@ Public Class CBase_c
             Loop
         Catch
             counter = 0
+            FileClose(1)
         End Try
 
         reader.Close()
@@ -229,6 +230,8 @@ Public Class CBase_c
                 End If
 
             Loop
+        Catch ex As XmlException
+            Throw
         Catch
             base_c_201 = 0
             Exit Function

@@ -77,6 +77,7 @@ Public Class CBase_n
             Loop
         Catch
             counter = 0
+            FileClose(1)
         End Try
 
         reader.Close()
@@ -233,8 +234,8 @@ Public Class CBase_n
 
                             bar_s = 0
 
-                        ' Only a Record end tag returns 1. End of file or an exception returns 0,
-                        ' and that record is not written.
+                        ' Only a Record end tag returns 1. An exception other than an XML error
+                        ' returns 0, and that record is not written.
                         Case Is = "Record"
                             base_n_201 = 1
                             Exit Function
@@ -245,6 +246,8 @@ Public Class CBase_n
                 End If
 
             Loop
+        Catch ex As XmlException
+            Throw
         Catch
             base_n_201 = 0
             Exit Function

@@ -89,6 +89,7 @@ Public Class CBeam
             Loop
         Catch
             Counter = 0
+            FileClose(1)
         End Try
 
         ' ファイルを閉じます
@@ -100,7 +101,8 @@ Public Class CBeam
 
     ''' <summary>
     ''' Reads from just after a Record start tag up to its end tag, filling the arrays. Returns 1
-    ''' only when the closing Record tag is reached; end of input or an exception returns 0.
+    ''' only when the closing Record tag is reached; an XML error is passed on, and any other
+    ''' exception returns 0.
     ''' </summary>
     Private Function beam_201(ByRef datf() As Single, _
                         ByRef dati() As Integer, _
@@ -249,6 +251,8 @@ Public Class CBeam
                 End If
             Loop
 
+        Catch ex As XmlException
+            Throw
         Catch
             beam_201 = 0
         End Try

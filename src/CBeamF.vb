@@ -31,7 +31,7 @@ Public Class CBeamF
                         beam_init(datf, dati, resf, resi, title, kei_mat)
 
                         ' Consumes input up to this record's closing tag. It returns 0 on an error
-                        ' or if the document ends first.
+                        ' other than an XML error, which it passes on.
                         chCurrent = beam_201(datf, dati, resf, resi, title, kei_mat, chWork)
                         If chCurrent > 0 Then
                             read_count = read_count + 1
@@ -44,6 +44,7 @@ Public Class CBeamF
             ' Any exception reports zero converted, even though earlier records were already
             ' written.
             read_count = 0
+            FileClose(1)
         End Try
 
         chWork.Close()
@@ -108,6 +109,8 @@ Public Class CBeamF
                 End If
             End While
 
+        Catch ex As XmlException
+            Throw
         Catch
             beam_201 = 0
         End Try

@@ -92,6 +92,7 @@ Public Class CBeamSR
             End While
         Catch
             num_case = 0
+            FileClose(1)
         End Try
 
         'xmlのクローズ
@@ -102,8 +103,8 @@ Public Class CBeamSR
 
 
     ''' <summary>
-    ''' Returns 1 on reaching the Record end tag. Returns 0 if the document ends first or reading
-    ''' throws. Text nodes are routed by the name of the most recent start element.
+    ''' Returns 1 on reaching the Record end tag. Passes an XML error on, and returns 0 on any
+    ''' other exception. Text nodes are routed by the name of the most recent start element.
     ''' </summary>
     Function beam_201( _
     ByRef datf1() As Single, _
@@ -313,6 +314,8 @@ Public Class CBeamSR
                 End If
 
             End While
+        Catch ex As XmlException
+            Throw
         Catch
             beam_201 = 0
             Exit Function

@@ -78,6 +78,7 @@ Public Class CBeam_g
             Loop
         Catch
             counter = 0
+            FileClose(1)
         End Try
 
         reader.Close()
@@ -88,8 +89,8 @@ Public Class CBeam_g
     End Function
 
     ''' <summary>
-    ''' Parses one Record up to its end tag. Returns 1 only at the closing Record tag; end of input
-    ''' or an exception returns 0.
+    ''' Parses one Record up to its end tag. Returns 1 only at the closing Record tag; an XML
+    ''' error is passed on, and any other exception returns 0.
     ''' </summary>
     Private Function beam_g_201(ByRef datf1() As Single, _
                         ByRef datf2(,) As Single, _
@@ -263,6 +264,8 @@ Public Class CBeam_g
                     End If
                 End If
             Loop
+        Catch ex As XmlException
+            Throw
         Catch
             beam_g_201 = 0
             Exit Function

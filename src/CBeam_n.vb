@@ -49,6 +49,7 @@ Public Class CBeam_n
             ' Any exception reports zero converted, yet records already written stay in the work
             ' file.
             read_count = 0
+            FileClose(1)
         End Try
         chWork.Close()
         Return read_count
@@ -167,10 +168,13 @@ Public Class CBeam_n
                     End Select
                 End If
             End While
+        Catch ex As XmlException
+            Throw
         Catch
             Return FUNC_NG
         End Try
-        ' Reached only when the document ends before the record closes.
+        ' Not reached by a document that ends before the record closes: the reader throws an XML
+        ' error, which is passed on.
         Return 0
     End Function
     Private Sub ext_def()

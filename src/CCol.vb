@@ -75,6 +75,7 @@ Public Class CCol
             ' Any exception from reading or writing turns the whole result into 0, although
             ' records already written stay in the work file.
             i = 0
+            FileClose(1)
 
         End Try
 
@@ -245,6 +246,8 @@ Public Class CCol
                 End If
             End While
 
+        Catch ex As Xml.XmlException
+            Throw
         Catch
 
             col_201 = 0
@@ -252,8 +255,8 @@ Public Class CCol
 
         End Try
 
-        ' Input that ends before the closing Record tag returns 0, so a truncated record is not
-        ' written.
+        ' Not reached by input that ends before the closing Record tag: the reader throws an XML
+        ' error, which is passed on.
         col_201 = 0
 
     End Function

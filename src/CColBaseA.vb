@@ -91,6 +91,7 @@ Public Class CColBaseA
             ' Any exception makes the whole read report 0, even though records already written
             ' stay in the file.
             col_base = 0
+            FileClose(1)
         End Try
         reader.Close()
         Return col_base
@@ -283,13 +284,15 @@ Public Class CColBaseA
                             ElseIf md(1) = 5 Then
                                 opt(4) = 1
                             End If
-                            ' 1 is returned only when the Record end tag is reached; an exception
-                            ' returns 0, and so does running out of input.
+                            ' 1 is returned only when the Record end tag is reached; an XML error
+                            ' is passed on, and any other exception returns 0.
                             NS = 1
                             GoTo P10
                     End Select
                 End If
             Loop
+        Catch ex As System.Xml.XmlException
+            Throw
         Catch
             NS = 0
             GoTo P10

@@ -58,6 +58,7 @@ Public Class CColBaseB
             ' Any exception, including one raised while writing, makes the result 0, although
             ' records already written stay in the work file.
             rec = 0
+            FileClose(1)
 
         End Try
 
@@ -66,8 +67,8 @@ Public Class CColBaseB
 
     End Function
     ''' <summary>
-    ''' Reads one Record up to its end tag. Returns 1 when the end tag is reached, and 0 when the
-    ''' stream ends first or an exception occurs.
+    ''' Reads one Record up to its end tag. Returns 1 when the end tag is reached, passes an XML
+    ''' error on, and returns 0 on any other exception.
     ''' </summary>
     Private Function col_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef opt() As Integer, ByRef ud() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
@@ -237,6 +238,8 @@ Public Class CColBaseB
 
             Loop
 
+        Catch ex As XmlException
+            Throw
         Catch
 
             flg = 0
@@ -244,7 +247,8 @@ Public Class CColBaseB
 
         End Try
 
-        ' The stream ended before the record's end tag, so the record is not written.
+        ' Not reached by a stream that ends before the record's end tag: the reader throws an XML
+        ' error, which is passed on.
         Return 0
 
 Exit1:

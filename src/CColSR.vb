@@ -78,6 +78,7 @@ Public Class CColSR
 
         Catch
             check = 0
+            FileClose(1)
         End Try
 
         ' Runs after the Catch, so the file is released on read errors as well.
@@ -88,7 +89,7 @@ Public Class CColSR
 
     ''' <summary>
     ''' Reads the children of one "Record" up to its end tag. Returns 1 when the end tag is reached,
-    ''' and 0 when the stream ends first or an exception is thrown.
+    ''' passes an XML error on, and returns 0 on any other exception.
     ''' </summary>
     Private Function col_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef opt() As Integer, ByRef ud() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
@@ -309,6 +310,8 @@ Public Class CColSR
                     End Select
                 End If
             End While
+        Catch ex As System.Xml.XmlException
+            Throw
         Catch
 
             col_201 = 0

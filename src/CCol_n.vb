@@ -70,6 +70,7 @@ Public Class CCol_n
             ' Any exception makes the result 0, though records already written stay in the work
             ' file.
             i = 0
+            FileClose(1)
 
         End Try
 
@@ -233,6 +234,8 @@ Public Class CCol_n
                 End If
             End While
 
+        Catch ex As Xml.XmlException
+            Throw
         Catch
 
             col_n_201 = 0
@@ -240,8 +243,8 @@ Public Class CCol_n
 
         End Try
 
-        ' Input that ends before the closing Record tag returns 0, so a truncated record is not
-        ' written.
+        ' Not reached by input that ends before the closing Record tag: the reader throws an XML
+        ' error, which is passed on.
         col_n_201 = 0
 
     End Function

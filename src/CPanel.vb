@@ -62,6 +62,7 @@ Public Class CPanel
             End While
         Catch
             check = 0
+            FileClose(1)
         End Try
 
         iReader.Close()
@@ -179,6 +180,8 @@ Public Class CPanel
                     End Select
                 End If
             End While
+        Catch ex As System.Xml.XmlException
+            Throw
         Catch
 
             panel_201 = 0

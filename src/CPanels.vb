@@ -110,14 +110,15 @@ Public Class CPanel_s
         Catch
             '	error: n=0
             n = 0
+            FileClose(1)
         End Try
         reader.Close()
         Return (n)
     End Function
 
     ''' <summary>
-    ''' Fills the arrays from one Record element. Returns 1 on its closing tag, or 0 if the stream
-    ''' ends first or an exception is caught.
+    ''' Fills the arrays from one Record element. Returns 1 on its closing tag, passes an XML error
+    ''' on, and returns 0 on any other exception.
     ''' </summary>
     Private Function panel_s_201(ByRef datf1() As Single, ByRef datf2() As Single, ByRef dati() As Integer, ByRef opt() As Integer, ByRef resf() As Single, ByRef resi() As Integer, ByRef title As String, ByRef reader As Xml.XmlTextReader) As Integer
 
@@ -251,6 +252,8 @@ Public Class CPanel_s
                 End If
 
             End While
+        Catch ex As Xml.XmlException
+            Throw
         Catch
 
             panel_s_201 = 0
@@ -451,6 +454,7 @@ Public Class CPanelSR
         Catch
             '	error: n=0
             n = 0
+            FileClose(1)
         End Try
         reader.Close()
         Return (n)
@@ -600,6 +604,8 @@ Public Class CPanelSR
                     End Select
                 End If
             End While
+        Catch ex As Xml.XmlException
+            Throw
         Catch
 
             panel_201 = 0

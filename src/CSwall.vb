@@ -51,6 +51,7 @@ Public Class CSwall
             End While
         Catch
             cnt = 0
+            FileClose(1)
         End Try
         reader.Close()
         swall_200 = cnt
@@ -164,8 +165,10 @@ Public Class CSwall
                     End If
                 End If
             Loop
+        Catch ex As XmlException
+            Throw
         Catch
-            ' Any failure while parsing returns 0, and the record is not written.
+            ' Any other failure while parsing returns 0, and the record is not written.
             code = 0
             Return code
         End Try

@@ -41,6 +41,7 @@ Public Class CWallSR
             End While
         Catch
             cnt = 0
+            FileClose(1)
         End Try
         reader.Close()
         swall_200 = cnt
@@ -222,6 +223,8 @@ Public Class CWallSR
                 End If
 
             Loop
+        Catch ex As XmlException
+            Throw
         Catch
             code = 0
             Return code

@@ -99,6 +99,7 @@ Public Class CYukoRC
             End While
         Catch
             n = 0
+            FileClose(1)
         End Try
 
         reader.Close()
@@ -107,8 +108,8 @@ Public Class CYukoRC
     End Function
 
     ''' <summary>
-    ''' Fills the arrays from the current Record up to its end tag. Returns 1 at the end tag and 0
-    ''' if the input ends first or a read fails. Elements the record omits keep their beam_init
+    ''' Fills the arrays from the current Record up to its end tag. Returns 1 at the end tag,
+    ''' passes an XML error on, and returns 0 on any other exception. Elements the record omits keep their beam_init
     ''' values.
     ''' </summary>
     Private Function beam_201(ByRef datf() As Single, ByRef dati() As Integer, ByRef resf() As Double, ByRef title As String, ByRef reader As XmlTextReader) As Integer
@@ -171,6 +172,8 @@ Public Class CYukoRC
                     End If
                 End If
             End While
+        Catch ex As XmlException
+            Throw
         Catch
             Return 0
         End Try

@@ -137,6 +137,7 @@ Public Class CYukoSRC
             End While
         Catch
             n = 0
+            FileClose(1)
         End Try
 
         reader.Close()
@@ -145,8 +146,8 @@ Public Class CYukoSRC
     End Function
 
     ''' <summary>
-    ''' Reads one Record up to its end tag and returns 1, or returns 0 if the input ends or a read
-    ''' fails. Omitted elements keep their beam_init values.
+    ''' Reads one Record up to its end tag and returns 1. It passes an XML error on, and returns 0
+    ''' on any other exception. Omitted elements keep their beam_init values.
     ''' </summary>
     Private Function beam_201(ByRef datf() As Single, ByRef dati() As Integer, ByRef resf() As Double, ByRef title As String, ByRef reader As XmlTextReader) As Integer
 
@@ -271,6 +272,8 @@ Public Class CYukoSRC
                     End If
                 End If
             End While
+        Catch ex As XmlException
+            Throw
         Catch
             Return 0
         End Try

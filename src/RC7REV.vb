@@ -63,6 +63,7 @@ Public Class CBase_s
 			' Any exception resets the count to 0, even when earlier records were already
 			' written.
 			counter_total = 0
+			FileClose(1)
 		End Try
 
 		reader.Close()
@@ -219,6 +220,8 @@ Public Class CBase_s
 					End If
 				End If
 			Loop
+		Catch ex As System.Xml.XmlException
+			Throw
 		Catch
 			flg = 0
 		End Try
@@ -426,6 +429,7 @@ Public Class CBase_u
 			Loop
 		Catch excp As Exception
 			counter_total = 0
+			FileClose(1)
 		End Try
 
 		reader.Close()
@@ -567,6 +571,8 @@ Public Class CBase_u
 					End If
 				End If
 			Loop
+		Catch ex As System.Xml.XmlException
+			Throw
 		Catch
 			flg = 0
 		End Try

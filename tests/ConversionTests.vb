@@ -320,13 +320,24 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub RecordCutOffByTheEndIsNeitherCountedNorWritten()
-        Dim b() As Byte = Run(".R03", "<Data><Record><Name>C1</Name></Record><Record><Name>二番目</Name></Record><Record><Name>C3")
+    Public Sub ExportCutOffWritesNothingAndLeavesTheDataFile()
+        Dim data_file As String = Scratch("kept.P04")
+        File.WriteAllBytes(data_file, {1, 2, 3})
+        RC6Mod.XmlFileName = Scratch("ToChart.Xml")
+        File.WriteAllText(RC6Mod.XmlFileName, "<Data><Record><Name>B1</Name></Record><Record><Name>B2</Name><B>60")
 
-        Assert.Equal(2, RC6Mod.counter)
-        Assert.Equal(2 * 477, b.Length)
-        Assert.Equal("二番目", Title(b, 477))
+        ToChart.ReadXml(data_file)
+
+        Assert.Equal(0, RC6Mod.counter)
+        Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(data_file))
         Assert.False(File.Exists(RC6Mod.FilWrk))
+    End Sub
+
+    <Fact>
+    Public Sub RecordThatOverflowsLeavesNoFileOpen()
+        Assert.Empty(Run(".R03", <Data><Record><Name>C1</Name><Place Name="X"><主筋>40000-D25</主筋></Place></Record></Data>))
+
+        Assert.Equal(477, Run(".R03", <Data><Record><Name>C1</Name></Record></Data>).Length)
     End Sub
 
     <Fact>
@@ -335,19 +346,6 @@ Public Class ConversionTests
 
         Assert.Empty(b)
         Assert.Empty(Directory.GetFiles(Path.GetTempPath(), "ToChart*.wrk"))
-    End Sub
-
-    <Fact>
-    Public Sub OnlyRecordCutOffLeavesTheDataFile()
-        Dim data_file As String = Scratch("kept.R02")
-        File.WriteAllBytes(data_file, {1, 2, 3})
-        RC6Mod.XmlFileName = Scratch("ToChart.Xml")
-        File.WriteAllText(RC6Mod.XmlFileName, "<Data><Record><Name>G1</Name><L>60")
-
-        ToChart.ReadXml(data_file)
-
-        Assert.Equal(0, RC6Mod.counter)
-        Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(data_file))
     End Sub
 
     <Fact>
