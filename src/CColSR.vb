@@ -170,10 +170,10 @@ Public Class CColSR
                             End If
 
                         Case "主筋"
-                            Call get_bar_data1(tmpval, bar_d_c, 10, dati1(child * Sn1), tmpI, opt(6))
+                            If child <> -1 Then Call get_bar_data1(tmpval, bar_d_c, 10, dati1(child * Sn1), tmpI, opt(6))
 
                         Case "HOOP"
-                            Call get_bar_data2(tmpval, bar_d_c, 10, dati1(child * Sn1 + 1), opt(7), dati1(child * Sn1 + 2))
+                            If child <> -1 Then Call get_bar_data2(tmpval, bar_d_c, 10, dati1(child * Sn1 + 1), opt(7), dati1(child * Sn1 + 2))
                         Case "鉄骨"
                             If child <> -1 And tmpval <> "" Then
 
