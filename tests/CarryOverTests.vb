@@ -6,10 +6,12 @@ Public Class CarryOverTests
     <Fact>
     Public Sub BeamMainBarsAfterTheXBarsAreIgnored()
         Dim b() As Byte = Run(".R02", <Data><Record><Name>G1</Name>
-                                          <X形配筋><主筋>2-D25</主筋></X形配筋><主筋>3-D29</主筋></Record></Data>)
+                                          <X形配筋><主筋>2-D25</主筋></X形配筋><主筋>3-D29</主筋></Record>
+                                          <Record><Name>G2</Name><X形配筋/></Record></Data>)
 
-        ' The X bars' count and size.
+        ' The X bars' count and size, and a record whose last element is X形配筋 still ends.
         Assert.Equal({2, 5}, {S(b, 557), S(b, 513)})
+        Assert.Equal(2 * 579, b.Length)
     End Sub
 
     <Fact>
