@@ -109,8 +109,8 @@ Public Class CYukoRC
 
     ''' <summary>
     ''' Fills the arrays from the current Record up to its end tag. Returns 1 at the end tag,
-    ''' passes an XML error on, and returns 0 on any other exception. Elements the record omits keep their beam_init
-    ''' values.
+    ''' passes an XML error on, and returns 0 on any other exception. Elements the record omits
+    ''' keep their beam_init values.
     ''' </summary>
     Private Function beam_201(ByRef datf() As Single, ByRef dati() As Integer, ByRef resf() As Double, ByRef title As String, ByRef reader As XmlTextReader) As Integer
 
