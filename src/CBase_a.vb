@@ -54,7 +54,7 @@ Public Class CBase_a
                 If reader.NodeType = Xml.XmlNodeType.Element Then
                     tag = reader.Name
                     ' The γ attribute goes to datf(18), and the element's text goes to datf(17).
-                    If tag = "コンクリート材料" Then datf(Dn) = GetFloatAttr(reader, "γ")
+                    If tag = "コンクリート材料" Then datf(18) = GetFloatAttr(reader, "γ")
                 ElseIf reader.NodeType = Xml.XmlNodeType.Text Then
                     val = reader.Value
                     ' Text is assigned to the most recently opened element, so unknown tags are

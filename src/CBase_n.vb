@@ -15,7 +15,7 @@ Public Class CBase_n
     Private Const EPP As Single = 0.0001
 
     ''' <summary>
-    ''' Dn is 14, so datf has 15 entries. It is also used as the dati index for the bolt count.
+    ''' Dn is 14, so datf has 15 entries.
     ''' </summary>
     Private Const Dn As Integer = 14
     Private Const Sn As Integer = 15
@@ -172,8 +172,7 @@ Public Class CBase_n
 
                         Case Is = "本数"
                             If bar_s = 3 Then
-                                ' Dn is 14, so the bolt count goes to dati(14).
-                                dati(Dn) = str_to_int(data, 0)     'ボルト本数
+                                dati(14) = str_to_int(data, 0)     'ボルト本数
                             End If
 
                         Case Is = "コンクリート材料"

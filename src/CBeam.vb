@@ -151,7 +151,7 @@ Public Class CBeam
                             ' Stored 1-based, so beam_init's default of 1 stands for Method 0.
                             opt(0) = RC6Mod.GetIntAttr(reader, "Method") + 1
                         Case "短期扱い"
-                            dati(Snmax) = RC6Mod.GetIntAttr(reader, "ID")
+                            dati(24) = RC6Mod.GetIntAttr(reader, "ID")
                         Case "スタラップ筋材料"
                             datf(31) = RC6Mod.GetFloatAttr(reader, "かぶり厚")
 

@@ -39,7 +39,7 @@ Public Class CBeamSR
         Dim dati1(17) As Integer
         Dim dati2(8) As Integer
         Dim kei_mat() As Integer
-        ReDim kei_mat(Dn1)
+        ReDim kei_mat(10)
 
         Dim xmlRead As XmlTextReader
 
@@ -243,7 +243,7 @@ Public Class CBeamSR
                                 End If
                             Case "上端主筋"     '上端主筋
                                 If posi <> -1 Then
-                                    ' 11 is the entry count of bar_d_c, indices 0 to Dn1.
+                                    ' 11 is the entry count of bar_d_c, indices 0 to 10.
                                     get_bar_data1(value, bar_d_c, 11, dati1(posi * Sn1), dati1(posi * Sn1 + 1), opt(12))
                                 End If
                             Case "下端主筋"     '下端主筋
@@ -280,11 +280,11 @@ Public Class CBeamSR
                             Case "Lj左"
                                 datf1(9) = str_to_float(value)
                             Case "Lj右"
-                                datf1(Dn1maxOld) = str_to_float(value)
+                                datf1(29) = str_to_float(value)
                             Case "Lf左"
                                 datf1(8) = str_to_float(value)
                             Case "Lf右"
-                                datf1(Rn) = str_to_float(value)
+                                datf1(28) = str_to_float(value)
 
                             Case "コンクリート材料"
                                 get_concrete_data(value, opt(2), datf1(30))
@@ -344,7 +344,7 @@ Public Class CBeamSR
         bar_d_c(7) = "D32"
         bar_d_c(8) = "D35"
         bar_d_c(9) = "D38"
-        bar_d_c(Dn1) = "D41"
+        bar_d_c(10) = "D41"
 
         ' Areas in cm² for the rebar name at the same index in bar_d_c.
         bar_at(0) = 0.71
@@ -357,7 +357,7 @@ Public Class CBeamSR
         bar_at(7) = 7.94
         bar_at(8) = 9.57
         bar_at(9) = 11.4
-        bar_at(Dn1) = 13.4
+        bar_at(10) = 13.4
 
         stl_def()
 
@@ -437,7 +437,7 @@ Public Class CBeamSR
             FilePut(1, s_space)
         Next i
 
-        For i = 0 To Dn1
+        For i = 0 To 10
             s_space = kei_mat(i)
             FilePut(1, s_space)
         Next i

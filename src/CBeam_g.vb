@@ -9,10 +9,6 @@ Public Class CBeam_g
 
     Private Const EPS As Single = 0.001
     Private Const EPP As Single = 0.0001
-    ''' <summary>
-    ''' DnOld and SnOld serve as plain indices into datf1 and dati as well as bounds of the write
-    ''' loops.
-    ''' </summary>
     Private Const Dn As Integer = 17
     Private Const Sn As Integer = 17
     Private Const Rn As Integer = 54
@@ -31,7 +27,7 @@ Public Class CBeam_g
     ''' so code 15 becomes 4.
     ''' </summary>
     Private DATA_TO_SNUM() As Integer = _
-                                {0, 1, 2, 3, SnOld}
+                                {0, 1, 2, 3, 15}
     Private bar_c(5) As String
 
     ''' <summary>
@@ -164,8 +160,7 @@ Public Class CBeam_g
                         Case "ウェブの有効率-端部"
                             datf1(14) = RC6Mod.str_to_float(tmp_str2)
                         Case "ウェブの有効率-継手部"
-                            ' SnOld is 15, so this stores datf1(15).
-                            datf1(SnOld) = RC6Mod.str_to_float(tmp_str2)
+                            datf1(15) = RC6Mod.str_to_float(tmp_str2)
                         Case "継手部の断面欠損"
                             opt(4) = RC6Mod.get_list_index(tmp_str2, _
                                                     RC6Mod.blt_c, 4)
@@ -173,7 +168,7 @@ Public Class CBeam_g
                         Case "コンクリート材料"
                             ' n receives scratch output only; the concrete value goes to
                             ' datf1(16).
-                            RC6Mod.get_concrete_data(tmp_str2, n, datf1(DnOld))
+                            RC6Mod.get_concrete_data(tmp_str2, n, datf1(16))
 
                         Case "B"
                             datf1(3) = RC6Mod.str_to_float(tmp_str2)
@@ -206,7 +201,7 @@ Public Class CBeam_g
                             RC6Mod.get_sub_string(tmp_str2, "-", _
                                             pos_name, tmp_str1, n)
                             If n > 0 Then
-                                dati(SnOld) = RC6Mod.str_to_int(pos_name, 0)
+                                dati(15) = RC6Mod.str_to_int(pos_name, 0)
                                 tmp_str2 = tmp_str1
                                 RC6Mod.get_sub_string(tmp_str2, "φ", _
                                                 pos_name, tmp_str1, n2)
@@ -359,7 +354,7 @@ Public Class CBeam_g
 
         ' Four values are packed as decimal digits, each 0..9. opt(3)=1, dati(16)=0, dati(17)=0,
         ' opt(6)=1 gives 1001.
-        tmp = opt(3) + 10 * dati(DnOld) + 100 * dati(17) + 1000 * opt(6)
+        tmp = opt(3) + 10 * dati(16) + 100 * dati(17) + 1000 * opt(6)
         FilePut(1, tmp)
 
         ' ファイルを閉じる
@@ -400,7 +395,7 @@ Public Class CBeam_g
             dati(i) = 0
         Next
         ' dati(13) defaults to 16 unless the stud text supplies a value.
-        dati(13) = DnOld
+        dati(13) = 16
 
         For i = 0 To 6
             opt(i) = 0

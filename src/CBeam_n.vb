@@ -108,9 +108,9 @@ Public Class CBeam_n
                             datf1(2) = str_to_float(wv)
                         Case "ウェブの有効率-端部"
                             ' The web ratios go to datf1(14) and datf1(15), which default to 1.
-                            datf1(DnOld - 1) = str_to_float(wv)
+                            datf1(14) = str_to_float(wv)
                         Case "ウェブの有効率-継手部"
-                            datf1(DnOld) = str_to_float(wv)
+                            datf1(15) = str_to_float(wv)
                         Case "継手部の断面欠損"
                             opt(4) = get_list_index(wv, blt_c, 4)
                         Case "軸力"
@@ -230,7 +230,7 @@ Public Class CBeam_n
 
         ' Packs two material IDs. For example, opt(5)=2 and opt(0)=3 give 10*3+3 = 33. The two
         ' stay separable only while opt(0) is 0..9.
-        sdata = SnOld * (opt(5) + 1) + opt(0)
+        sdata = 10 * (opt(5) + 1) + opt(0)
         FilePut(1, sdata)
         For i = 1 To 2
             sdata = opt(i)
@@ -241,7 +241,7 @@ Public Class CBeam_n
         ' One decimal digit per field. For example, opt(3)=1, dati(11)=2, dati(12)=0, opt(7)=1 and
         ' opt(6)=0 give 1+20+0+1000 = 1021. An opt(6) above 3 exceeds the Short range, and any
         ' other field above 9 collides with the next digit.
-        sdata = opt(3) + SnOld * dati(SnOld + 1) + 100 * dati(SnOld + 2) + _
+        sdata = opt(3) + 10 * dati(11) + 100 * dati(12) + _
             1000 * opt(7) + 10000 * opt(6)
         FilePut(1, sdata)
 

@@ -142,7 +142,7 @@ Public Class CCol
                         Case "Name"
                             title = wxax
                         Case "コンクリート材料"
-                            Call get_concrete_data(wxax, dati(Dn), datf(28))
+                            Call get_concrete_data(wxax, dati(14), datf(28))
                         Case "B"
                             ' Per-axis values sit in blocks of Dn: X uses datf 0 to 13 and Y uses
                             ' 14 to 27, so D in the Y place lands in datf(15).
@@ -185,7 +185,7 @@ Public Class CCol
                                                         dati(12))
                                 Else
                                     Call get_bar_data1(wxax, bar_d_c, 11, _
-                                                        dati(Sn + 11 + tpos), num, _
+                                                        dati(17 + tpos), num, _
                                                         dati(12))
                                 End If
                             End If
@@ -310,10 +310,10 @@ Public Class CCol
         FilePut(1, p)
         p = dati(13)
         FilePut(1, p)
-        ' Three codes share one Short: dati(Dn) as units, dati(15) as tens and dati(Rn) as
+        ' Three codes share one Short: dati(14) as units, dati(15) as tens and dati(16) as
         ' hundreds, so each must stay within 0 to 9 to be separable. For example, 2, 1 and 0 give
         ' 12.
-        p = dati(Dn) + 10 * dati(15) + 100 * dati(Rn)
+        p = dati(14) + 10 * dati(15) + 100 * dati(16)
         FilePut(1, p)
         For i = Snmax To 17 Step -1
             p = dati(i)

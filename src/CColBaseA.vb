@@ -50,11 +50,11 @@ Public Class CColBaseA
         Dim resf(1, Rn) As Single                   'Design Results
         Dim dati1(Sn1max) As Integer                'Integer Data
         Dim dati2(Sn2) As Integer                   'Integer Data dati2(0-2) Section Type , dati2(3,4) ID as STEELMEMB
-        Dim datf2(1, Sn2 + 2) As Single
+        Dim datf2(1, 7) As Single
         Dim opt(Optmax) As Integer
         Dim ud(1) As Integer
         Dim title As String
-        Dim kei_mat(Sn1max - 1) As Integer          'Matrix Number
+        Dim kei_mat(10) As Integer          'Matrix Number
         Dim col_base As Integer
         Dim reader As System.Xml.XmlTextReader
 
@@ -157,7 +157,7 @@ Public Class CColBaseA
 
                         Case "材料"
                             If XNode = 1 Then
-                                opt(LOAD_IND) = GetIntAttr(reader, "ID")
+                                opt(10) = GetIntAttr(reader, "ID")
                             End If
 
                         Case "フープ筋径"
@@ -179,7 +179,7 @@ Public Class CColBaseA
                             If pos <> -1 Then datf1(pos * Dn1 + 1) = str_to_float(xtext)
                         Case "主筋"
                             ' Main bar data goes to dati1(0) for X and dati1(6) for Y.
-                            If pos <> -1 Then get_bar_data1(xtext, bar_d_c, LOAD_IND, dati1(pos * 6), sec_pl, opt(6))
+                            If pos <> -1 Then get_bar_data1(xtext, bar_d_c, 10, dati1(pos * 6), sec_pl, opt(6))
                         Case "鉄骨"
                             If pos <> -1 And xtext <> "" Then
                                 get_stl_memb(xtext, sec_kd, sec_pl, Stl, 0)
@@ -231,7 +231,7 @@ Public Class CColBaseA
                         Case "By"
                             datf1(23) = str_to_float(xtext)
                         Case "Ax"
-                            If XNode = 1 Then datf1(LOAD_IND) = str_to_float(xtext)
+                            If XNode = 1 Then datf1(10) = str_to_float(xtext)
                         Case "Ay"
                             If XNode = 1 Then datf1(24) = str_to_float(xtext)
                         Case "径"
@@ -241,7 +241,7 @@ Public Class CColBaseA
                                 ' diameter is stored as an index into bar_d_c.
                                 opt(9) = itmp1
                             ElseIf XNode = 2 Then
-                                opt(6) = get_list_index(xtext, bar_d_c, LOAD_IND)
+                                opt(6) = get_list_index(xtext, bar_d_c, 10)
                             End If
                         Case "本数-X"
                             If XNode = 1 Then
@@ -319,8 +319,7 @@ P10:
         bar_d_c(7) = "D32"
         bar_d_c(8) = "D35"
         bar_d_c(9) = "D38"
-        ' Index 10 (LOAD_IND) is D41.
-        bar_d_c(LOAD_IND) = "D41"
+        bar_d_c(10) = "D41"
 
         '鉄筋の断面積
         bar_at(0) = 0.71
@@ -417,8 +416,7 @@ P10:
         Next
 
         ' Matrix Number Storage
-        For i = 0 To LOAD_IND
-            ' All 11 kei_mat entries (0..LOAD_IND) are written.
+        For i = 0 To 10
             dati = kei_mat(i)
             FilePut(1, dati)
         Next i

@@ -12,12 +12,11 @@ Public Class CColBaseB
 
     Public Function col_200() As Integer
 
-        Dim datf1(BH_IND - 1) As Single, datf2(1, 7) As Single, dati1(FB_IND - 1) As Integer
+        Dim datf1(Dn1max) As Single, datf2(1, 7) As Single, dati1(Sn1max) As Integer
         Dim dati2(Sn2) As Integer, kei_mat() As Integer
         Dim opt(Optmax) As Integer, resf(1, Rn) As Single, title As String, ud(1) As Integer
         Dim rec As Integer, reader As XmlTextReader
-        Const Sn1INT As Integer = Sn1max
-        ReDim kei_mat(Sn1INT - 1)
+        ReDim kei_mat(10)
 
         rec = 0
 
@@ -118,7 +117,7 @@ Public Class CColBaseB
                                 ' アンカーボルト.
                                 p_exist = 1
                             Case "材料"
-                                If p_exist = 1 Then opt(LOAD_IND) = GetIntAttr(reader, "ID")
+                                If p_exist = 1 Then opt(10) = GetIntAttr(reader, "ID")
                         End Select
                     Case XmlNodeType.Text
                         ' Text is matched against the name of the last start element, so an
@@ -134,9 +133,9 @@ Public Class CColBaseB
                             Case "D"
                                 If i_dir <> -1 Then datf1(i_dir * 14 + 1) = str_to_float(itm_str)
                             Case "主筋"
-                                If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, LOAD_IND, dati1(i_dir * 6), bar_d, opt(6))
+                                If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, 10, dati1(i_dir * 6), bar_d, opt(6))
                             Case "HOOP"
-                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, LOAD_IND, m_no, opt(7), dati1(i_dir * 6 + 2))
+                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, 10, m_no, opt(7), dati1(i_dir * 6 + 2))
                             Case "鉄骨"
                                 If i_dir <> -1 And itm_str <> "" Then
                                     get_stl_memb(itm_str, m_no, bar_d, p_dat, 0)
@@ -189,7 +188,7 @@ Public Class CColBaseB
                             Case "By"
                                 datf1(23) = str_to_float(itm_str)
                             Case "Ax"
-                                If p_exist = 1 Then datf1(LOAD_IND) = str_to_float(itm_str)
+                                If p_exist = 1 Then datf1(10) = str_to_float(itm_str)
                             Case "Ay"
                                 If p_exist = 1 Then datf1(24) = str_to_float(itm_str)
                             Case "径"
@@ -262,8 +261,7 @@ Exit1:
         bar_m_c(0) = "SD295"
         bar_m_c(1) = "SD345"
         bar_m_c(2) = "SD390"
-        ' bar_d_c(i) pairs with bar_at(i), e.g. D10 with 0.71. Both have 11 entries, with index 10
-        ' written as LOAD_IND.
+        ' bar_d_c(i) pairs with bar_at(i), e.g. D10 with 0.71. Both have 11 entries.
         bar_d_c(0) = "D10"
         bar_d_c(1) = "D13"
         bar_d_c(2) = "D16"
@@ -274,7 +272,7 @@ Exit1:
         bar_d_c(7) = "D32"
         bar_d_c(8) = "D35"
         bar_d_c(9) = "D38"
-        bar_d_c(LOAD_IND) = "D41"
+        bar_d_c(10) = "D41"
         bar_at(0) = 0.71
         bar_at(1) = 1.27
         bar_at(2) = 1.99
@@ -285,7 +283,7 @@ Exit1:
         bar_at(7) = 7.94
         bar_at(8) = 9.57
         bar_at(9) = 11.4
-        bar_at(LOAD_IND) = 13.4
+        bar_at(10) = 13.4
         stl_def()
         stl_def_add()
 
@@ -372,8 +370,8 @@ Exit1:
             FilePut(1, x)
         Next
 
-        ' Writes all 11 entries of kei_mat, indices 0 to LOAD_IND.
-        For j = 0 To LOAD_IND
+        ' Writes all 11 entries of kei_mat, indices 0 to 10.
+        For j = 0 To 10
             Dim x As Short
             x = kei_mat(j)
             FilePut(1, x)
@@ -389,7 +387,7 @@ Exit1:
         Dim i As Integer
         Dim j As Integer
         ' Clears all 38 entries of datf1.
-        For i = 0 To BE_IND
+        For i = 0 To Dn1max
 
             datf1(i) = 0.0!
         Next

@@ -247,7 +247,7 @@ Public Class CColSR
                             If child <> -1 Then
                                 ' hd lands at offset 11 of the direction block: index 11 for X, 25
                                 ' for Y.
-                                datf1(Sn1max + child * Dn1) = str_to_float(tmpval)
+                                datf1(11 + child * Dn1) = str_to_float(tmpval)
                             End If
 
                         Case "rMy-柱頭"

@@ -21,7 +21,7 @@ Public Class CCol_n
     Public Function col_n_200() As Integer
 
         Dim datf1(Dn) As Single
-        Dim datf2(MAX_SHAPE) As Single
+        Dim datf2(7) As Single
         Dim dati(Sn) As Integer
         Dim opt(4) As Integer
         Dim resf(Rn) As Single
@@ -165,9 +165,9 @@ Public Class CCol_n
                                 opt(0) = 2
                             End If
                         Case "ウェブの有効率"
-                            ' datf1(DnOld) is the last single of the lower block written by
+                            ' datf1(21) is the last single of the lower block written by
                             ' col_n_170.
-                            datf1(DnOld) = str_to_float(wxax)
+                            datf1(21) = str_to_float(wxax)
                         Case "冷間成形角形鋼管の地震時応力割増率"
                             datf1(22) = str_to_float(wxax)
                         Case "l1"
@@ -284,7 +284,7 @@ Public Class CCol_n
             FilePut(1, datf1(i))
         Next i
 
-        For i = 0 To MAX_SHAPE
+        For i = 0 To 7
             FilePut(1, datf2(i))
         Next i
 
@@ -353,7 +353,7 @@ Public Class CCol_n
             datf1(i) = 0!
         Next i
 
-        For i = 0 To MAX_SHAPE
+        For i = 0 To 7
             datf2(i) = 0!
         Next i
 

@@ -162,7 +162,7 @@ Public Class CPanel
                             If type = 3 Then
                                 datf(17) = str_to_float(xtext)
                             ElseIf type = 4 Then
-                                datf(Snmax) = str_to_float(xtext)
+                                datf(19) = str_to_float(xtext)
                             End If
                         Case "コンクリート材料"
                             get_concrete_data(xtext, dati(18), datf(23))
@@ -276,12 +276,12 @@ Public Class CPanel
     Private Sub panel_init(ByRef datf() As Single, ByRef dati() As Integer, ByRef resf() As Single, ByRef title As String, ByRef kei_mat() As Integer)
         Dim i As Integer
 
-        ' Index 21 (reached through Rnmax) defaults to 0.75 and 22 to 1.1. Index 23 defaults to
+        ' Index 21 defaults to 0.75 and 22 to 1.1. Index 23 defaults to
         ' 21.0 and is where get_concrete_data writes.
         For i = 0 To Dnmax
             If i = 2 Or i = 5 Or i = 8 Or i = 11 Then
                 datf(i) = 60.0
-            ElseIf i = Rnmax Then
+            ElseIf i = 21 Then
                 datf(i) = 0.75
             ElseIf i = 22 Then
                 datf(i) = 1.1

@@ -549,9 +549,7 @@ Public Class CPanelSR
                             End If
                         Case "階高-下"
                             If sign = 1 Then
-                                ' Optmax is 11, so this writes datf1(11), next to datf1(10) above.
-                                ' Changing Optmax would move this value.
-                                datf1(Optmax) = str_to_float(t_value)
+                                datf1(11) = str_to_float(t_value)
                             End If
                         Case "HOOP"
                             If sign = 1 Then

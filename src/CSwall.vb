@@ -149,7 +149,7 @@ Public Class CSwall
                                 Call get_bar_data1(readerData, bar_d_c, 11, dati(2 + 2 * hoop_dir), dummy, dati(3 + 2 * hoop_dir))
                             End If
                         Case "コンクリート材料"
-                            Call get_concrete_data(readerData, dati(15), datf(Dn))
+                            Call get_concrete_data(readerData, dati(15), datf(12))
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
                     '終了要素
@@ -286,7 +286,7 @@ Public Class CSwall
             datf(ndx) = 0.0
         Next
         datf(11) = 1.5
-        datf(Dn) = 21
+        datf(12) = 21
         For ndx = 0 To 16
             Select Case ndx
               Case 1

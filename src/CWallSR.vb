@@ -8,8 +8,7 @@ Public Class CWallSR
     Const DATA_BYTE As Integer = 413
     Const RC_DT As Single = 6.0!
     ''' <summary>
-    ''' S_IND is the base of the column steel in datf (21 to 28) and also the index of the 種別 code
-    ''' in dati. Changing it moves both.
+    ''' S_IND is the index of the 種別 code in dati.
     ''' </summary>
     Const S_IND As Integer = 21
     ''' <summary>
@@ -174,7 +173,7 @@ Public Class CWallSR
                                 ' datf(27).
                                 get_stl_memb(readerData, dummy, count, stl, 1)
                                 For idx = 0 To 3
-                                    datf(S_IND + 4 * colum + idx) = stl(idx)
+                                    datf(21 + 4 * colum + idx) = stl(idx)
                                 Next
                                 '梁鉄骨
                             ElseIf girder <> -1 Then

@@ -394,7 +394,7 @@ Public Class CBase_u
 
 		Dim strTitle As String
 		Dim datf1(Dn1) As Single	' 入力データ（実数）
-		Dim datf2(Sn2 + 2) As Single	' 入力データ（実数）
+		Dim datf2(7) As Single	' 入力データ（実数）
 		Dim dati1(Sn1) As Integer		' 入力データ（整数）
 		Dim dati2(5) As Integer		' 入力データ（整数）
 		Dim resf(Rn) As Single	' 結果データ、、、以下は削除予定
@@ -445,14 +445,14 @@ Public Class CBase_u
 		Dim flg As Integer
 		Dim fshapenumber, fshapetype As Integer
 		Dim tDatF As Single() = New Single(7) {}
-		Dim TempNamei As String() = New String(Sn1 - 1) {}
+		Dim TempNamei As String() = New String(MAX_BAR) {}
 		Dim no_recused As Integer
 
 		' 鉄筋異配列設定、、、この場所に書くと文字配列の再生成にかかる
 		' 要素名の設定
 		For i = 0 To MAX_BAR
 			' Builds the names D10 through D41 from bar_n, so ext_def must run first, as
-			' base_u_200 does. TempNamei has upper bound Sn1 - 1 = 10, matching MAX_BAR.
+			' base_u_200 does. TempNamei has upper bound MAX_BAR.
 			TempNamei(i) = "D" & bar_n(i)
 		Next
 
@@ -556,8 +556,7 @@ Public Class CBase_u
 					ElseIf gNode = "QS" Then
 						datf1(5) = str_to_float(data)
 					ElseIf gNode = "bh" Then
-						' MAX_BAR is 10, so bh lands in datf1(10).
-						datf1(MAX_BAR) = str_to_float(data)
+						datf1(10) = str_to_float(data)
 					End If
 
 				ElseIf reader.NodeType = System.Xml.XmlNodeType.EndElement Then
