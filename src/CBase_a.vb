@@ -3,10 +3,10 @@ Public Class CBase_a
     Const Dn = 18, Rn = 25, DATA_BYTE_OLD = 347, DATA_BYTE = 387
 
     Function base_a_200() As Integer
-        Dim datf(18) As Single
+        Dim datf(Dn) As Single
         Dim dati1(1) As Integer
         Dim dati2(11) As Integer
-        Dim resf(1, 25) As Single
+        Dim resf(1, Rn) As Single
         Dim ls(1) As Integer
         Dim resi(1, 1) As Integer
         Dim kei_mat(10) As Integer

@@ -323,13 +323,13 @@ Public Class CBase_c
 
         ' The FilePut calls give no position, so each value follows the previous one. This order
         ' is the record layout.
-        For j = 0 To 21
+        For j = 0 To Dn
             wkf = datf(j)
             FilePut(1, wkf)
         Next
 
         For i = 0 To 1
-            For j = 0 To 21
+            For j = 0 To Rn
                 wkf = resf(i, j)
                 FilePut(1, wkf)
             Next
@@ -397,7 +397,7 @@ Public Class CBase_c
 
         Dim i, j As Integer
 
-        For i = 0 To 21
+        For i = 0 To Dn
             datf(i) = 0
         Next
 
@@ -421,7 +421,7 @@ Public Class CBase_c
         dati2(5) = 0
 
         For i = 0 To 1
-            For j = 0 To 21
+            For j = 0 To Rn
                 resf(i, j) = 0
             Next
         Next

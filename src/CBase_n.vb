@@ -30,8 +30,8 @@ Public Class CBase_n
     ''' <summary>
     ''' These private tables hide any shared ones with the same names and are filled by ext_def.
     ''' </summary>
-    Private bar_n(10) As Integer
-    Private bar_at(10) As Single
+    Private bar_n(MAX_BAR) As Integer
+    Private bar_at(MAX_BAR) As Single
     Private bar_mat(2) As String
 #End Region
 
@@ -97,7 +97,7 @@ Public Class CBase_n
         Dim i, iKaisu As Integer
         Dim iWork As Integer
         Dim bar_m As String
-        Dim bar_d(10) As String
+        Dim bar_d(MAX_BAR) As String
         Dim bar_s As Integer
 
         ' Produces "D10" to "D41" in the same index order as bar_at.
@@ -315,19 +315,19 @@ Public Class CBase_n
         ' position is left.
         Call title_fil(title, 0, (n - 1) * datsize + 1)
 
-        For i = 0 To 14
+        For i = 0 To Dn
             wkf = datf(i)
             FilePut(1, wkf)
         Next
 
         ' Values are narrowed to Short, and anything outside -32768..32767 throws, which
         ' base_n_200 turns into a result of 0.
-        For i = 0 To 15
+        For i = 0 To Sn
             cntr = dati(i)
             FilePut(1, cntr)
         Next
 
-        For i = 0 To 21
+        For i = 0 To Rn
             wkf = resf(i)
             FilePut(1, wkf)
         Next
@@ -348,7 +348,7 @@ Public Class CBase_n
 
         Dim i As Integer
 
-        For i = 0 To 14
+        For i = 0 To Dn
             datf(i) = 0
         Next
 
@@ -359,7 +359,7 @@ Public Class CBase_n
         datf(7) = 235
         datf(9) = 21
 
-        For i = 0 To 15
+        For i = 0 To Sn
             dati(i) = 0
         Next
 
@@ -369,7 +369,7 @@ Public Class CBase_n
         dati(7) = 4
         dati(9) = 1
 
-        For i = 0 To 21
+        For i = 0 To Rn
             resf(i) = 0
         Next
 

@@ -36,8 +36,8 @@ Public Class CBeamSR
 
         Dim datf1(Dn1max) As Single    'Ｂ、Ｄ、タブ、編長、Cr、εt、他
         Dim datf2(2, 7) As Single
-        Dim dati1(17) As Integer
-        Dim dati2(8) As Integer
+        Dim dati1(Sn1max) As Integer
+        Dim dati2(Sn2) As Integer
         Dim kei_mat() As Integer
         ReDim kei_mat(10)
 
@@ -218,7 +218,7 @@ Public Class CBeamSR
                                     '断面形状番号の変換
                                     dati2(3 + posi) = temp
                                     ' The first matching entry wins.
-                                    For sign = 0 To 4
+                                    For sign = 0 To MAX_SHAPE
                                         If shape = DATA_TO_SNUM(sign) Then
                                             dati2(posi) = sign
                                             Exit For

@@ -34,9 +34,9 @@ Public Class CBeam_g
     ''' Returns the count of records written, or 0 if an exception escapes the loop.
     ''' </summary>
     Public Function beam_g_200() As Integer
-        Dim datf1(17) As Single
+        Dim datf1(Dn) As Single
         Dim datf2(2, 7) As Single
-        Dim dati(17) As Integer
+        Dim dati(Sn) As Integer
         Dim opt(6) As Integer
         Dim resf(Rn) As Single
 
@@ -391,7 +391,7 @@ Public Class CBeam_g
             Next
         Next
 
-        For i = 0 To 17
+        For i = 0 To Sn
             dati(i) = 0
         Next
         ' dati(13) defaults to 16 unless the stud text supplies a value.

@@ -247,7 +247,7 @@ Public Class CBeam_n
 
         ' Fields beyond the older layout follow in descending index order. Keep this order,
         ' because the file is read by position.
-        For i = 22 To 17 Step -1
+        For i = Dn To 17 Step -1
             FilePut(1, datf1(i))
         Next
         For i = Rn To 56 Step -1

@@ -179,7 +179,7 @@ Public Class CColBaseA
                             If pos <> -1 Then datf1(pos * Dn1 + 1) = str_to_float(xtext)
                         Case "主筋"
                             ' Main bar data goes to dati1(0) for X and dati1(6) for Y.
-                            If pos <> -1 Then get_bar_data1(xtext, bar_d_c, 10, dati1(pos * 6), sec_pl, opt(6))
+                            If pos <> -1 Then get_bar_data1(xtext, bar_d_c, 10, dati1(pos * Sn1), sec_pl, opt(6))
                         Case "鉄骨"
                             If pos <> -1 And xtext <> "" Then
                                 get_stl_memb(xtext, sec_kd, sec_pl, Stl, 0)

@@ -109,7 +109,7 @@ Public Class CColBaseB
                             Case "種別"
                                 ' dati1 holds 6 entries per direction, so the Y value goes to
                                 ' dati1(9).
-                                If i_dir <> -1 Then dati1(i_dir * 6 + 3) = GetIntAttr(reader, "ID")
+                                If i_dir <> -1 Then dati1(i_dir * Sn1 + 3) = GetIntAttr(reader, "ID")
                             Case "鉄骨材料"
                                 opt(5) = GetIntAttr(reader, "ID")
                             Case "アンカーボルト"
@@ -129,13 +129,13 @@ Public Class CColBaseB
                             Case "B"
                                 ' datf1 holds 14 entries per direction: B of Y goes to datf1(14),
                                 ' and NL of Y to datf1(17).
-                                If i_dir <> -1 Then datf1(i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(i_dir * Dn1) = str_to_float(itm_str)
                             Case "D"
-                                If i_dir <> -1 Then datf1(i_dir * 14 + 1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(i_dir * Dn1 + 1) = str_to_float(itm_str)
                             Case "主筋"
-                                If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, 10, dati1(i_dir * 6), bar_d, opt(6))
+                                If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, 10, dati1(i_dir * Sn1), bar_d, opt(6))
                             Case "HOOP"
-                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, 10, m_no, opt(7), dati1(i_dir * 6 + 2))
+                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, 10, m_no, opt(7), dati1(i_dir * Sn1 + 2))
                             Case "鉄骨"
                                 If i_dir <> -1 And itm_str <> "" Then
                                     get_stl_memb(itm_str, m_no, bar_d, p_dat, 0)
@@ -167,21 +167,21 @@ Public Class CColBaseB
                                     End If
                                 End If
                             Case "NL"
-                                If i_dir <> -1 Then datf1(3 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(3 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "ML"
-                                If i_dir <> -1 Then datf1(5 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(5 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "QL"
-                                If i_dir <> -1 Then datf1(7 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(7 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "NE"
-                                If i_dir <> -1 Then datf1(4 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(4 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "ME"
-                                If i_dir <> -1 Then datf1(6 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(6 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "QE"
-                                If i_dir <> -1 Then datf1(8 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(8 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "Lf"
-                                If i_dir <> -1 Then datf1(13 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(13 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "h"
-                                If i_dir <> -1 Then datf1(11 + i_dir * 14) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(11 + i_dir * Dn1) = str_to_float(itm_str)
                             Case "Bx"
                                 ' Bx, By and 埋込み長さ are taken regardless of Place or アンカーボルト.
                                 datf1(9) = str_to_float(itm_str)
@@ -322,7 +322,7 @@ Exit1:
 
         ' Entries 28 to 37 come first in reverse order, then 0 to 27, so everything after them
         ' keeps the older 0-to-27 layout.
-        For i = 37 To 28 Step -1
+        For i = Dn1max To Dn1maxOld + 1 Step -1
             FilePut(1, datf1(i))
         Next
 
@@ -401,9 +401,9 @@ Exit1:
         For i = 0 To Sn1max
             ' In each 6-entry direction block, entries 0 and 1 get 2, entry 2 gets 100 and the
             ' rest get 0; e.g. dati1(6) = 2 and dati1(8) = 100.
-            If (i Mod 6) < 2 Then
+            If (i Mod Sn1) < 2 Then
                 dati1(i) = 2
-            ElseIf ((i Mod 6) = 2) Then
+            ElseIf ((i Mod Sn1) = 2) Then
 
                 dati1(i) = 100
             Else

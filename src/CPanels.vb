@@ -335,7 +335,7 @@ Public Class CPanel_s
         Dim i As Integer
 
         'initialize
-        For i = 0 To 9
+        For i = 0 To Dn
             datf1(i) = 0.0!
         Next i
         ' Slot 4 defaults to 1.5. panel_s_201 only writes slots 0 to 3, so this value reaches the
@@ -346,19 +346,19 @@ Public Class CPanel_s
             datf2(i) = 0.0!
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn
             dati(i) = 0
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn
             opt(i) = 0
         Next i
 
-        For i = 0 To 9
+        For i = 0 To Rn
             resf(i) = 0.0!
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn
             resi(i) = 0
         Next i
 
@@ -673,7 +673,7 @@ Public Class CPanelSR
 
         ' Slots 23 down to 14 go first, in descending order, then slots 0 to 13. Whatever reads
         ' the work file must use this order.
-        For i = Dn1max To 14 Step -1
+        For i = Dn1max To Dn1maxOld + 1 Step -1
             FilePut(1, datf1(i))
         Next i
         For i = 0 To Dn1maxOld
@@ -686,16 +686,16 @@ Public Class CPanelSR
             Next j
         Next i
 
-        For i = 0 To 9
+        For i = 0 To Rnmax
             FilePut(1, resf(i))
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn1max
             st = CShort(dati1(i))
             FilePut(1, st)
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn2max
             st = CShort(dati2(i))
             FilePut(1, st)
         Next i
@@ -734,7 +734,7 @@ Public Class CPanelSR
 
         datf1(14) = 21.0!     'sd=0でコンクリート強度を与える
 
-        For i = 0 To 5
+        For i = 0 To Sn1max
             dati1(i) = 0
         Next i
         dati1(0) = 150    'フープピッチ
@@ -745,7 +745,7 @@ Public Class CPanelSR
             Next j
         Next i
 
-        For i = 0 To 5
+        For i = 0 To Sn2max
             dati2(i) = 0
         Next i
 
@@ -759,7 +759,7 @@ Public Class CPanelSR
             End If
         Next i
 
-        For i = 0 To 9
+        For i = 0 To Rnmax
             resf(i) = 0.0!
         Next i
 

@@ -104,9 +104,9 @@ Public Class CYukoSRC
 
         ' These literal bounds must equal Dn, Sn and Rn. beam_init and beam_170 loop to those
         ' constants and would run past shorter arrays.
-        Dim datf(29) As Single
-        Dim dati(29) As Integer
-        Dim resf(39) As Double
+        Dim datf(Dn) As Single
+        Dim dati(Sn) As Integer
+        Dim resf(Rn) As Double
         Dim kei_mat(10) As Integer
         Dim title As String
 

@@ -260,31 +260,31 @@ Public Class CBase_s
 
 		'// 実数データ
 		' （実数データ１，結果データ）
-		For i = 0 To 8  ' 旧形式のコンパチモード
+		For i = 0 To DnOld  ' 旧形式のコンパチモード
 			FilePut(1, datf(i))
 		Next
-		For i = 0 To 23
+		For i = 0 To RnOld
 			FilePut(1, resf(i))
 		Next
 
 		' 整数データ
-		For i = 0 To 12  ' 旧形式のコンパチモード
+		For i = 0 To SnOld  ' 旧形式のコンパチモード
 			dat = dati(i)
 			FilePut(1, dat)
 		Next
 
 		' 実数データ（５・・・以降）
-		For i = 9 To 12
+		For i = DnOld + 1 To Dn
 			FilePut(1, datf(i))
 		Next
 
 		' 結果データ
-		For i = 24 To 29
+		For i = RnOld + 1 To Rn
 			FilePut(1, resf(i))
 		Next
 
 		' 整数データ５
-		For i = 13 To 15
+		For i = SnOld + 1 To 15
 			dat = dati(i)
 			FilePut(1, dat)
 		Next
@@ -313,7 +313,7 @@ Public Class CBase_s
 		Dim i As Integer
 
 		' 旧形式データ
-		For i = 0 To 12
+		For i = 0 To Dn
 			' These defaults remain when a Record lacks the matching tag. For example, datf(0)
 			' stays 235 without an F inside アンカーボルト.
 			If i <= 1 Then
@@ -329,7 +329,7 @@ Public Class CBase_s
 			End If
 		Next
 
-		For i = 0 To 18
+		For i = 0 To Sn
 			If i = 13 Or i = 14 Or i = 16 Then
 				dati(i) = 1
 			Else
@@ -337,7 +337,7 @@ Public Class CBase_s
 			End If
 		Next
 
-		For i = 0 To 29
+		For i = 0 To Rn
 			resf(i) = 0
 		Next
 
@@ -632,10 +632,10 @@ Public Class CBase_u
 		' Singles and 18 Shorts.
 		Call title_fil(title, 0, (n - 1) * datsize + 1)
 		'// 実数データ
-		For i = 19 To 15 Step -1
+		For i = Dn1 To Dn1Old + 1 Step -1
 			FilePut(1, datf1(i))
 		Next
-		For i = 0 To 14
+		For i = 0 To Dn1Old
 			FilePut(1, datf1(i))
 		Next
 		'// 実数データ
@@ -643,7 +643,7 @@ Public Class CBase_u
 			FilePut(1, datf2(i))
 		Next
 		' 結果データ
-		For i = 0 To 20
+		For i = 0 To Rn
 			FilePut(1, resf(i))
 		Next
 		' 整数データ
@@ -686,7 +686,7 @@ Public Class CBase_u
 			dati2(i) = 0
 		Next
 
-		For i = 0 To 20
+		For i = 0 To Rn
 			resf(i) = 0
 		Next
 
