@@ -11,7 +11,6 @@ Public Class CBase_a
         Dim resi(1, 1) As Integer
         Dim kei_mat(10) As Integer
         Dim title As String = ""
-        Dim n As Integer
         Dim counter As Integer = 0
         Dim reader As New System.Xml.XmlTextReader(XmlFileName)
         ' With no resolver, external DTDs and entities referenced by the file are not fetched.
@@ -27,12 +26,11 @@ Public Class CBase_a
                         base_a_init(datf, dati1, dati2, resf, resi, ls, title, kei_mat)
                         ' base_a_201 consumes the reader up to this record's end tag, so the outer
                         ' loop resumes after the record.
-                        n = base_a_201(datf, dati1, dati2, resf, resi, ls, title, kei_mat, reader)
-                        If n > 0 Then
+                        If base_a_201(datf, dati1, dati2, resf, resi, ls, title, kei_mat, reader) > 0 Then
                             counter += 1
                             ' counter is incremented first, so the first imported record goes to
                             ' slot 1.
-                            n = base_a_170(datf, dati1, dati2, resf, resi, ls, title, kei_mat, counter, 1)
+                            base_a_170(datf, dati1, dati2, resf, resi, ls, title, kei_mat, counter, 1)
                         End If
                     End If
                 End If
@@ -184,31 +182,31 @@ Public Class CBase_a
         Next i
         For i = 0 To 1
             For j = 0 To 1
-                sResult = CShort(resi(i, j))
+                sResult = resi(i, j)
                 FilePut(1, sResult)
             Next j
         Next i
-        sResult = CShort(dati1(0))
+        sResult = dati1(0)
         FilePut(1, sResult)
-        sResult = CShort(dati1(1))
+        sResult = dati1(1)
         FilePut(1, sResult)
-        sResult = CShort(ls(0))
+        sResult = ls(0)
         FilePut(1, sResult)
-        sResult = CShort(ls(1))
+        sResult = ls(1)
         FilePut(1, sResult)
         For i = 0 To 10
-            sResult = CShort(kei_mat(i))
+            sResult = kei_mat(i)
             FilePut(1, sResult)
         Next i
         ' This packs two values in base 100, so 5 and 7 give 705. dati2(1) must stay below 100.
-        sResult = CShort(dati2(1) + 100 * dati2(2))
+        sResult = dati2(1) + 100 * dati2(2)
         FilePut(1, sResult)
         ' This packs four single decimal digits. Each of dati2(3..6) must be 0 to 9, and the
         ' result must fit in a Short.
-        sResult = CShort(dati2(3) + 10 * dati2(4) + 100 * dati2(5) + 1000 * dati2(6))
+        sResult = dati2(3) + 10 * dati2(4) + 100 * dati2(5) + 1000 * dati2(6)
         FilePut(1, sResult)
         For i = 7 To 11
-            sResult = CShort(dati2(i))
+            sResult = dati2(i)
             FilePut(1, sResult)
         Next i
         FileClose(1)
@@ -216,7 +214,7 @@ Public Class CBase_a
     End Function
 
     Private Sub base_a_init(ByRef datf() As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef resi(,) As Integer, ByRef ls() As Integer, ByRef title As String, ByRef kei_mat() As Integer)
-        ' Records are read sequentially. Any exception, including a CShort overflow in base_a_170,
+        ' Records are read sequentially. Any exception, including a Short overflow in base_a_170,
         ' reports zero imported even though earlier records were already written to the work file.
         Dim i, j As Integer
         For i = 0 To Dn

@@ -313,7 +313,6 @@ Public Class CBase_c
         Dim i, j As Integer
         Dim cntr As Short
 
-        Dim wkf As Single
         Dim wki As Short
         ' Binary mode does not truncate, so reopening the file for each record keeps the earlier
         ' records.
@@ -324,14 +323,12 @@ Public Class CBase_c
         ' The FilePut calls give no position, so each value follows the previous one. This order
         ' is the record layout.
         For j = 0 To Dn
-            wkf = datf(j)
-            FilePut(1, wkf)
+            FilePut(1, datf(j))
         Next
 
         For i = 0 To 1
             For j = 0 To Rn
-                wkf = resf(i, j)
-                FilePut(1, wkf)
+                FilePut(1, resf(i, j))
             Next
         Next
 

@@ -96,7 +96,6 @@ Public Class CBase_n
         Dim data, name As String
         Dim i, iKaisu As Integer
         Dim iWork As Integer
-        Dim bar_m As String
         Dim bar_d(MAX_BAR) As String
         Dim bar_s As Integer
 
@@ -307,7 +306,6 @@ Public Class CBase_n
         Dim i As Integer
         Dim cntr As Short
 
-        Dim wkf As Single
 
         FileOpen(1, FilWrk, OpenMode.Binary, OpenAccess.Write)
 
@@ -316,8 +314,7 @@ Public Class CBase_n
         Call title_fil(title, 0, (n - 1) * datsize + 1)
 
         For i = 0 To Dn
-            wkf = datf(i)
-            FilePut(1, wkf)
+            FilePut(1, datf(i))
         Next
 
         ' Values are narrowed to Short, and anything outside -32768..32767 throws, which
@@ -328,8 +325,7 @@ Public Class CBase_n
         Next
 
         For i = 0 To Rn
-            wkf = resf(i)
-            FilePut(1, wkf)
+            FilePut(1, resf(i))
         Next
 
         ' A trailing zero Short completes the record.

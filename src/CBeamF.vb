@@ -11,7 +11,7 @@ Public Class CBeamF
     Private Const DATA_BYTE As Integer = 475
 
     Public Function beam_200() As Integer
-        Dim datf(Dn) As Single, dati(Sn) As Integer, chWork As XmlTextReader, chCurrent As Integer
+        Dim datf(Dn) As Single, dati(Sn) As Integer, chWork As XmlTextReader
         Dim resf(Rn) As Single, resi(Rni) As Integer, title As String, read_count As Integer, kei_mat(10) As Integer
 
         read_count = 0
@@ -32,8 +32,7 @@ Public Class CBeamF
 
                         ' Consumes input up to this record's closing tag. It returns 0 on an error
                         ' other than an XML error, which it passes on.
-                        chCurrent = beam_201(datf, dati, resf, resi, title, kei_mat, chWork)
-                        If chCurrent > 0 Then
+                        If beam_201(datf, dati, resf, resi, title, kei_mat, chWork) > 0 Then
                             read_count = read_count + 1
                             beam_170(datf, dati, resf, resi, title, kei_mat, read_count, FUNC_OK)
                         End If

@@ -104,9 +104,6 @@ Public Class CBeam_g
         Dim id As Integer
         Dim pos As Integer
         Dim d_array(7) As Single
-        Dim key_doc As String
-
-        Dim dyad(5) As Single
 
         Try
             pos = -1
@@ -248,12 +245,11 @@ Public Class CBeam_g
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
 
-                    key_doc = reader.Name
                     ' Leaving a Place resets pos, so text between Places is not assigned to any
                     ' position.
-                    If key_doc = "Place" Then
+                    If reader.Name = "Place" Then
                         pos = -1
-                    ElseIf key_doc = "Record" Then
+                    ElseIf reader.Name = "Record" Then
                         beam_g_201 = 1
                         Exit Function
                     End If

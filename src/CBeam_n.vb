@@ -17,7 +17,7 @@ Public Class CBeam_n
     Private DATA_TO_SNUM() As Integer = {0, 1, 2, 3, 9, 15}
     Public Function beam_n_200() As Integer
         Dim datf1(Dn) As Single, datf2(2, 7) As Single, dati(Sn) As Integer, opt(7) As Integer
-        Dim chWork As XmlTextReader, chCurrent As Integer
+        Dim chWork As XmlTextReader
         Dim resf(Rn) As Single, resi(5) As Integer, title As String
         Dim read_count As Integer
         read_count = 0
@@ -35,8 +35,7 @@ Public Class CBeam_n
                         ' beam_n_201 keeps reading with the same reader up to this record's
                         ' closing tag, so the outer loop resumes after it. Only a positive result
                         ' writes the record.
-                        chCurrent = beam_n_201(datf1, datf2, dati, opt, resf, resi, title, chWork)
-                        If chCurrent > 0 Then
+                        If beam_n_201(datf1, datf2, dati, opt, resf, resi, title, chWork) > 0 Then
                             read_count = read_count + 1
                             ' read_count is the 1-based slot number, so records land contiguously
                             ' in reading order.

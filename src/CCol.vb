@@ -25,8 +25,6 @@ Public Class CCol
         Dim kei_mat() As Integer
         Dim i As Integer
         Dim ud(2) As Integer
-        Dim ret_value As Integer
-        Dim k As Integer
         Dim reader As Xml.XmlTextReader
 
         ReDim kei_mat(10)
@@ -53,14 +51,12 @@ Public Class CCol
 
                         Call col_init(datf, dati, resf, ud, title, kei_mat)
 
-                        ret_value = col_201(datf, dati, resf, ud, title, kei_mat, reader)
-
                         ' A record is written only when col_201 reached its closing Record tag,
                         ' and i doubles as the record number, so skipped records leave no gap in
                         ' the file.
-                        If ret_value > 0 Then
+                        If col_201(datf, dati, resf, ud, title, kei_mat, reader) > 0 Then
                             i += 1
-                            k = col_170(datf, dati, resf, ud, title, kei_mat, i, 1)
+                            col_170(datf, dati, resf, ud, title, kei_mat, i, 1)
                         End If
 
                     End If

@@ -108,9 +108,8 @@ Public Class CColBaseA
         Dim Place As String
 
         Dim xtext As String
-        Dim pos, NS As Integer
+        Dim pos As Integer
         Dim Stl As Single() = New Single(7) {}
-        Dim itmp1 As Integer
         Dim md As Integer()
         Dim sec_pl As Integer
         Dim sec_kd As Integer
@@ -236,10 +235,9 @@ Public Class CColBaseA
                             If XNode = 1 Then datf1(24) = str_to_float(xtext)
                         Case "径"
                             If XNode = 1 Then
-                                itmp1 = str_to_int(xtext, 0)
                                 ' The anchor diameter is stored as a number, but the shear-bar
                                 ' diameter is stored as an index into bar_d_c.
-                                opt(9) = itmp1
+                                opt(9) = str_to_int(xtext, 0)
                             ElseIf XNode = 2 Then
                                 opt(6) = get_list_index(xtext, bar_d_c, 10)
                             End If
@@ -286,21 +284,17 @@ Public Class CColBaseA
                             End If
                             ' 1 is returned only when the Record end tag is reached; an XML error
                             ' is passed on, and any other exception returns 0.
-                            NS = 1
-                            GoTo P10
+                            Return 1
                     End Select
                 End If
             Loop
         Catch ex As System.Xml.XmlException
             Throw
         Catch
-            NS = 0
-            GoTo P10
+            Return 0
         End Try
 
         Return 0
-P10:
-        Return NS
     End Function
 
     Private Sub ext_def()
@@ -361,7 +355,6 @@ P10:
         '****************************************************
         Dim dati As Short
         Dim i, j As Integer
-        Dim iRtn As Integer
 
         ' File number 1 is the one that FileClose releases below.
         FileOpen(1, FilWrk, OpenMode.Binary, OpenAccess.Write)
@@ -421,11 +414,8 @@ P10:
             FilePut(1, dati)
         Next i
 
-        Dim tmpArr(0) As Integer
-        tmpArr(0) = 1
-        FileClose(tmpArr)
-        iRtn = 1
-        Return iRtn
+        FileClose(1)
+        Return 1
     End Function
 
 

@@ -76,7 +76,6 @@ Public Class CColBaseB
         Dim work As String
         Dim mem_no() As Integer
         Dim p_dat(7) As Single
-        Dim flg As Integer
         Dim p_exist As Integer
         ReDim mem_no(1)
         ' i_dir is 0 inside Place X, 1 inside Place Y and -1 elsewhere; directional fields outside
@@ -229,8 +228,7 @@ Public Class CColBaseB
                                 End If
 
 
-                                flg = 1
-                                GoTo Exit1
+                                Return 1
                         End Select
 
                 End Select
@@ -241,19 +239,13 @@ Public Class CColBaseB
             Throw
         Catch
 
-            flg = 0
-            GoTo Exit1
+            Return 0
 
         End Try
 
         ' Not reached by a stream that ends before the record's end tag: the reader throws an XML
         ' error, which is passed on.
         Return 0
-
-Exit1:
-
-        col_201 = flg
-
 
     End Function
     Private Sub ext_def()

@@ -94,7 +94,6 @@ Public Class CColSR
     Private Function col_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef opt() As Integer, ByRef ud() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
         Dim xtext As String
-        Dim neo_xml As String
         Dim tmpval As String
         Dim n As Integer
         Dim child As Integer
@@ -276,9 +275,7 @@ Public Class CColSR
                             datf1(31) = str_to_float(tmpval)
                     End Select
                 ElseIf (reader.NodeType = System.Xml.XmlNodeType.EndElement) Then
-                    neo_xml = reader.Name
-
-                    Select Case neo_xml
+                    Select Case reader.Name
                         Case "Place"
                             child = -1
                         Case "Record"

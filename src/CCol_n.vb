@@ -28,8 +28,6 @@ Public Class CCol_n
         Dim resi(1) As Integer
         Dim title As String
         Dim i As Integer
-        Dim k As Integer
-        Dim ret_value As Integer
         Dim reader As Xml.XmlTextReader
 
         i = 0
@@ -50,13 +48,11 @@ Public Class CCol_n
 
                         Call col_n_init(datf1, datf2, dati, opt, resf, resi, title)
 
-                        ret_value = col_n_201(datf1, datf2, dati, opt, resf, resi, title, reader)
-
                         ' Only records that reached their closing tag are written, numbered
                         ' without gaps.
-                        If ret_value > 0 Then
+                        If col_n_201(datf1, datf2, dati, opt, resf, resi, title, reader) > 0 Then
                             i += 1
-                            k = col_n_170(datf1, datf2, dati, opt, resf, resi, title, i, 1)
+                            col_n_170(datf1, datf2, dati, opt, resf, resi, title, i, 1)
                         End If
 
                     End If

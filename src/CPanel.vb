@@ -168,8 +168,7 @@ Public Class CPanel
                             get_concrete_data(xtext, dati(18), datf(23))
                     End Select
                 ElseIf (reader.NodeType = System.Xml.XmlNodeType.EndElement) Then
-                    xtext = reader.Name
-                    Select Case xtext
+                    Select Case reader.Name
                         Case "Record"
                             panel_201 = 1
                             Exit Function

@@ -123,7 +123,6 @@ Public Class CPanel_s
     Private Function panel_s_201(ByRef datf1() As Single, ByRef datf2() As Single, ByRef dati() As Integer, ByRef opt() As Integer, ByRef resf() As Single, ByRef resi() As Integer, ByRef title As String, ByRef reader As Xml.XmlTextReader) As Integer
 
         Dim ai As Integer
-        Dim dummy As String
         Dim key As String
         Dim sign As Integer
         Dim stl_d As Integer
@@ -239,8 +238,7 @@ Public Class CPanel_s
                     End Select
 
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then
-                    dummy = reader.Name
-                    Select Case dummy
+                    Select Case reader.Name
                         Case "左の梁", "右の梁", "下の柱", "上の柱"
                             ' Closing a member clears sign, so later text such as Name is not
                             ' taken as member data.
@@ -307,19 +305,19 @@ Public Class CPanel_s
         Next i
 
         For i = 0 To Sn
-            ' CShort throws for values outside -32768 to 32767. Within panel_s_200 that ends the
+            ' Narrowing to Short throws for values outside -32768 to 32767. Within panel_s_200 that ends the
             ' whole read with 0.
-            st = CShort(dati(i))
+            st = dati(i)
             FilePut(1, st)
         Next i
 
         For i = 0 To Sn
-            st = CShort(opt(i))
+            st = opt(i)
             FilePut(1, st)
         Next i
 
         For i = 0 To Sn
-            st = CShort(resi(i))
+            st = resi(i)
             FilePut(1, st)
         Next i
 
@@ -463,11 +461,9 @@ Public Class CPanelSR
     Private Function panel_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf() As Single, ByRef opt() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As Xml.XmlTextReader) As Integer
 
         Dim ai As Integer
-        Dim dummy As String
         Dim key As String
         Dim stl_d As Integer
         Dim stl_m As Integer
-        Dim str_sign(1) As Integer
         Dim sign As Integer
         Dim t_float(7) As Single
         Dim t_value As String
@@ -590,8 +586,7 @@ Public Class CPanelSR
                     End Select
                     '
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then
-                    dummy = reader.Name
-                    Select Case dummy
+                    Select Case reader.Name
                         Case "柱", "梁"
                             ' Returning sign to 0 keeps later text from being taken as member
                             ' data.
@@ -691,23 +686,23 @@ Public Class CPanelSR
         Next i
 
         For i = 0 To Sn1max
-            st = CShort(dati1(i))
+            st = dati1(i)
             FilePut(1, st)
         Next i
 
         For i = 0 To Sn2max
-            st = CShort(dati2(i))
+            st = dati2(i)
             FilePut(1, st)
         Next i
 
-        ' opt has 12 entries, written as Shorts. CShort throws for values beyond the Short range.
+        ' opt has 12 entries, written as Shorts, which throw for values beyond the Short range.
         For i = 0 To Optmax
-            st = CShort(opt(i))
+            st = opt(i)
             FilePut(1, st)
         Next i
 
         For i = 0 To 10
-            st = CShort(kei_mat(i))
+            st = kei_mat(i)
             FilePut(1, st)
         Next i
 

@@ -75,7 +75,6 @@ Public Class CSwall
         Dim colum As Integer = -1
         Dim hoop_dir As Integer = -1
         Dim bar_dir As String()
-        Dim code As Integer
         Dim dummy As Integer
         ReDim bar_dir(2)
         Try
@@ -160,8 +159,7 @@ Public Class CSwall
                     ElseIf reader.Name = "Record" Then
                         ' The reader stays on this end tag, so the caller's next Read continues
                         ' after the record.
-                        code = 1
-                        Return code
+                        Return 1
                     End If
                 End If
             Loop
@@ -169,8 +167,7 @@ Public Class CSwall
             Throw
         Catch
             ' Any other failure while parsing returns 0, and the record is not written.
-            code = 0
-            Return code
+            Return 0
         End Try
         Return 0
     End Function
@@ -265,10 +262,7 @@ Public Class CSwall
             ipt = kei_mat(i)
             FilePut(1, ipt)
         Next
-        Dim FilNum() As Integer
-        ReDim FilNum(0)
-        FilNum(0) = 1
-        FileClose(FilNum)
+        FileClose(1)
         Return 1
     End Function
     ''' <summary>

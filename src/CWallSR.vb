@@ -68,7 +68,6 @@ Public Class CWallSR
         Dim colum As Integer = -1
         Dim girder As Integer = -1
         Dim reinf As Integer = -1
-        Dim code As Integer
         Try
             Do While reader.Read()
                 If reader.NodeType = XmlNodeType.Element Then
@@ -216,8 +215,7 @@ Public Class CWallSR
                         girder = -1
                         reinf = -1
                     ElseIf reader.Name = "Record" Then
-                        code = 1
-                        Return code
+                        Return 1
                     End If
                 End If
 
@@ -225,8 +223,7 @@ Public Class CWallSR
         Catch ex As XmlException
             Throw
         Catch
-            code = 0
-            Return code
+            Return 0
         End Try
         Return 0
     End Function
@@ -312,10 +309,7 @@ Public Class CWallSR
             ipt = kei_mat(i)
             FilePut(1, ipt)
         Next
-        Dim FilNum() As Integer
-        ReDim FilNum(0)
-        FilNum(0) = 1
-        FileClose(FilNum)
+        FileClose(1)
         Return 1
     End Function
     ''' <summary>

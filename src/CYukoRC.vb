@@ -226,12 +226,12 @@ Public Class CYukoRC
 
         Dim i As Integer
 
-        FileOpen(1, FilWrk, OpenMode.Binary, OpenAccess.Write, OpenShare.Default, -1)
+        FileOpen(1, FilWrk, OpenMode.Binary, OpenAccess.Write)
 
         title_fil(title, 0, (n - 1) * datsize + 1)
 
         For i = 0 To Dn
-            FilePut(1, datf(i), -1)
+            FilePut(1, datf(i))
         Next
 
         Dim data As Short
@@ -239,20 +239,19 @@ Public Class CYukoRC
             ' Integer fields are stored as 2-byte Shorts, and a value outside -32768..32767 throws
             ' here.
             data = dati(i)
-            FilePut(1, data, -1)
+            FilePut(1, data)
         Next
 
         For i = 0 To Rn
-            FilePut(1, resf(i), -1)
+            FilePut(1, resf(i))
         Next
 
         For i = 0 To 10
             data = kei_mat(i)
-            FilePut(1, data, -1)
+            FilePut(1, data)
         Next
 
-        Dim ary1() As Integer = {1}
-        FileClose(ary1)
+        FileClose(1)
 
         beam_170 = 1
     End Function
