@@ -97,17 +97,17 @@ Public Class CBase_n
         Dim i, iKaisu As Integer
         Dim iWork As Integer
         Dim bar_d(MAX_BAR) As String
-        Dim bar_s As Integer
+        Dim section As Integer
 
         ' Produces "D10" to "D41" in the same index order as bar_at.
         For i = 0 To MAX_BAR
             bar_d(i) = "D" & bar_n(i)
         Next
 
-        ' bar_s marks the enclosing section: 1 鉄骨部材, 2 ベースプレート, 3 アンカーボルト, 4 根巻き柱, and 0 outside
+        ' section marks the enclosing one: 1 鉄骨部材, 2 ベースプレート, 3 アンカーボルト, 4 根巻き柱, and 0 outside
         ' any of them. Tags such as B and D fill different fields depending on it and are ignored
         ' at 0.
-        bar_s = 0
+        section = 0
 
         Try
             Do While reader.Read()
@@ -118,19 +118,19 @@ Public Class CBase_n
                     Select Case name
                         Case Is = "鉄骨部材"
 
-                            bar_s = 1
+                            section = 1
 
                         Case Is = "ベースプレート"
 
-                            bar_s = 2
+                            section = 2
 
                         Case Is = "アンカーボルト"
 
-                            bar_s = 3
+                            section = 3
 
                         Case Is = "根巻き柱"
 
-                            bar_s = 4
+                            section = 4
                     End Select
 
                 ElseIf reader.NodeType = XmlNodeType.Text Then
@@ -142,68 +142,68 @@ Public Class CBase_n
                             title = data
 
                         Case Is = "B"
-                            If bar_s = 1 Then     'H断面:幅
+                            If section = 1 Then     'H断面:幅
                                 dati(0) = str_to_int(data, 0)
-                            ElseIf bar_s = 2 Then 'BaseP:幅
+                            ElseIf section = 2 Then 'BaseP:幅
                                 dati(2) = str_to_int(data, 0)
-                            ElseIf bar_s = 4 Then '根巻き柱:b
+                            ElseIf section = 4 Then '根巻き柱:b
                                 datf(0) = str_to_float(data)
                             End If
 
                         Case Is = "D"
-                            If bar_s = 1 Then     'H断面:せい
+                            If section = 1 Then     'H断面:せい
                                 dati(12) = str_to_int(data, 0)
-                            ElseIf bar_s = 2 Then 'BaseP:せい
+                            ElseIf section = 2 Then 'BaseP:せい
                                 dati(13) = str_to_int(data, 0)
-                            ElseIf bar_s = 4 Then     '根巻き柱:D
+                            ElseIf section = 4 Then     '根巻き柱:D
                                 datf(11) = str_to_float(data)
                             End If
 
                         Case Is = "F"
-                            If bar_s = 3 Then
+                            If section = 3 Then
                                 datf(7) = str_to_float(data)     'ボルト材料基準強度(N/mm2)
                             End If
 
                         Case Is = "径"
-                            If bar_s = 3 Then
+                            If section = 3 Then
                                 dati(4) = str_to_int(data, 0)      'ボルト径
                             End If
 
                         Case Is = "本数"
-                            If bar_s = 3 Then
+                            If section = 3 Then
                                 dati(14) = str_to_int(data, 0)     'ボルト本数
                             End If
 
                         Case Is = "コンクリート材料"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 ' iWork is a scratch output and its value is not kept.
                                 Call get_concrete_data(data, iWork, datf(9))    '根巻き柱：コンクリート材料
                             End If
 
                         Case Is = "H"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 datf(1) = str_to_float(data)                '根巻き柱：H
                             End If
 
                         Case Is = "主筋"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 Call get_bar_data1(data, bar_d, MAX_BAR, dati(5), iKaisu, dati(7))    '根巻き柱：主筋
 
                             End If
 
                         Case Is = "主筋材料"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 dati(9) = get_list_index(data, bar_mat, 2)  '根巻き柱：主筋材料インデックス
                             End If
 
 
                         Case Is = "HOOP"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 Call get_bar_data2(data, bar_d, MAX_BAR, iWork, dati(8), dati(6))              '根巻き柱：HOOP
                             End If
 
                         Case Is = "HOOP筋材料"
-                            If bar_s = 4 Then
+                            If section = 4 Then
                                 dati(10) = get_list_index(data, bar_mat, 2)  '根巻き柱：HOOP筋材料インデックス
                             End If
 
@@ -226,11 +226,11 @@ Public Class CBase_n
                     name = reader.Name
                     Select Case name
 
-                        ' Closing a section clears bar_s, so B or D tags that follow outside a
+                        ' Closing a section clears it, so B or D tags that follow outside a
                         ' section are ignored.
                         Case Is = "鉄骨部材", "ベースプレート", "アンカーボルト", "根巻き柱"
 
-                            bar_s = 0
+                            section = 0
 
                         ' Only a Record end tag returns 1. An exception other than an XML error
                         ' returns 0, and that record is not written.

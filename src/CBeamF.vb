@@ -11,28 +11,28 @@ Public Class CBeamF
     Private Const DATA_BYTE As Integer = 475
 
     Public Function beam_200() As Integer
-        Dim datf(Dn) As Single, dati(Sn) As Integer, chWork As XmlTextReader
+        Dim datf(Dn) As Single, dati(Sn) As Integer, reader As XmlTextReader
         Dim resf(Rn) As Single, resi(Rni) As Integer, title As String, read_count As Integer, kei_mat(10) As Integer
 
         read_count = 0
-        chWork = New XmlTextReader(XmlFileName)
+        reader = New XmlTextReader(XmlFileName)
         ' With no resolver, external DTDs and entities named in the file are not fetched.
-        chWork.XmlResolver = Nothing
+        reader.XmlResolver = Nothing
 
         ext_def()
         ' kei_mat is read once and written unchanged with every record, because beam_init does not
         ' reset it.
         get_kei_mat(kei_mat)
         Try
-            While chWork.Read()
-                If chWork.NodeType = XmlNodeType.Element Then
+            While reader.Read()
+                If reader.NodeType = XmlNodeType.Element Then
 
-                    If chWork.Name = "Record" Then
+                    If reader.Name = "Record" Then
                         beam_init(datf, dati, resf, resi, title, kei_mat)
 
                         ' Consumes input up to this record's closing tag. It returns 0 on an error
                         ' other than an XML error, which it passes on.
-                        If beam_201(datf, dati, resf, resi, title, kei_mat, chWork) > 0 Then
+                        If beam_201(datf, dati, resf, resi, title, kei_mat, reader) > 0 Then
                             read_count = read_count + 1
                             beam_170(datf, dati, resf, resi, title, kei_mat, read_count, FUNC_OK)
                         End If
@@ -46,7 +46,7 @@ Public Class CBeamF
             FileClose(1)
         End Try
 
-        chWork.Close()
+        reader.Close()
         beam_200 = read_count
     End Function
     Private Function beam_201( _

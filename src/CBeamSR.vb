@@ -128,7 +128,7 @@ Public Class CBeamSR
         Dim temp As Integer
         Dim shape As Integer
         Dim sdata() As Single
-        Dim sign As Integer         '<>0：信号有り
+        Dim id As Integer
         Dim num_place As Integer
 
         ReDim sdata(7)
@@ -218,17 +218,17 @@ Public Class CBeamSR
                                     '断面形状番号の変換
                                     dati2(3 + posi) = temp
                                     ' The first matching entry wins.
-                                    For sign = 0 To MAX_SHAPE
-                                        If shape = DATA_TO_SNUM(sign) Then
-                                            dati2(posi) = sign
+                                    For id = 0 To MAX_SHAPE
+                                        If shape = DATA_TO_SNUM(id) Then
+                                            dati2(posi) = id
                                             Exit For
                                         End If
-                                    Next sign
+                                    Next id
 
                                     '断面寸法データの変換
-                                    For sign = 0 To 7
-                                        datf2(posi, sign) = sdata(sign)
-                                    Next sign
+                                    For id = 0 To 7
+                                        datf2(posi, id) = sdata(id)
+                                    Next id
                                 End If
 
                             Case "B"        '幅

@@ -17,25 +17,25 @@ Public Class CBeam_n
     Private DATA_TO_SNUM() As Integer = {0, 1, 2, 3, 9, 15}
     Public Function beam_n_200() As Integer
         Dim datf1(Dn) As Single, datf2(2, 7) As Single, dati(Sn) As Integer, opt(7) As Integer
-        Dim chWork As XmlTextReader
+        Dim reader As XmlTextReader
         Dim resf(Rn) As Single, resi(5) As Integer, title As String
         Dim read_count As Integer
         read_count = 0
-        chWork = New XmlTextReader(XmlFileName)
+        reader = New XmlTextReader(XmlFileName)
         ' With no resolver, external DTDs and entities named in the file are not fetched.
-        chWork.XmlResolver = Nothing
+        reader.XmlResolver = Nothing
         ext_def()
         Try
-            While chWork.Read()
-                If chWork.NodeType = XmlNodeType.Element Then
-                    If chWork.Name = "Record" Then
+            While reader.Read()
+                If reader.NodeType = XmlNodeType.Element Then
+                    If reader.Name = "Record" Then
                         ' Reset before every record, so a tag missing from this record gets its
                         ' default instead of the previous record's value.
                         beam_n_init(datf1, datf2, dati, opt, resf, resi, title)
                         ' beam_n_201 keeps reading with the same reader up to this record's
                         ' closing tag, so the outer loop resumes after it. Only a positive result
                         ' writes the record.
-                        If beam_n_201(datf1, datf2, dati, opt, resf, resi, title, chWork) > 0 Then
+                        If beam_n_201(datf1, datf2, dati, opt, resf, resi, title, reader) > 0 Then
                             read_count = read_count + 1
                             ' read_count is the 1-based slot number, so records land contiguously
                             ' in reading order.
@@ -50,7 +50,7 @@ Public Class CBeam_n
             read_count = 0
             FileClose(1)
         End Try
-        chWork.Close()
+        reader.Close()
         Return read_count
     End Function
     Private Function beam_n_201( _
@@ -59,7 +59,7 @@ Public Class CBeam_n
     ByRef title As String, ByRef reader As XmlTextReader) As Integer
         Dim curr_name As String, wv As String
         Dim place As String, PlaceID As Integer
-        Dim i As Integer, opt_val(7) As Single, CurrentD As Integer, CurrentE As Integer
+        Dim i As Integer, sizes(7) As Single, shape As Integer, size_count As Integer
         Dim fhead(5) As Single
 
         Try
@@ -116,15 +116,15 @@ Public Class CBeam_n
                             datf1(17) = str_to_float(wv)
                         Case "部材"
                             If PlaceID <> -1 Then
-                                get_stl_memb(wv, CurrentD, CurrentE, opt_val, 0)
-                                ' dati(0..2) hold the shape index and dati(3..5) hold CurrentE,
+                                get_stl_memb(wv, shape, size_count, sizes, 0)
+                                ' dati(0..2) hold the shape index and dati(3..5) hold size_count,
                                 ' one per place: left end, centre, right end.
-                                dati(PlaceID + 3) = CurrentE
+                                dati(PlaceID + 3) = size_count
                                 i = 0
                                 ' Finds the shape index whose code matches. If none matches,
                                 ' dati(PlaceID) keeps its default of 0.
                                 While i <= MAX_SHAPE
-                                    If CurrentD = DATA_TO_SNUM(i) Then
+                                    If shape = DATA_TO_SNUM(i) Then
                                         dati(PlaceID) = i
                                         Exit While
                                     End If
@@ -132,7 +132,7 @@ Public Class CBeam_n
                                 End While
                                 i = 0
                                 While i <= 7
-                                    datf2(PlaceID, i) = opt_val(i)
+                                    datf2(PlaceID, i) = sizes(i)
                                     i = i + 1
                                 End While
                             End If

@@ -23,13 +23,13 @@ Public Class CCol
         Dim resf(Rnmax) As Single
         Dim title As String
         Dim kei_mat() As Integer
-        Dim i As Integer
+        Dim counter As Integer
         Dim ud(2) As Integer
         Dim reader As Xml.XmlTextReader
 
         ReDim kei_mat(10)
 
-        i = 0
+        counter = 0
 
         reader = New Xml.XmlTextReader(XmlFileName)
         ' With no resolver, external DTDs and entities named in the input file are not fetched.
@@ -52,11 +52,11 @@ Public Class CCol
                         Call col_init(datf, dati, resf, ud, title, kei_mat)
 
                         ' A record is written only when col_201 reached its closing Record tag,
-                        ' and i doubles as the record number, so skipped records leave no gap in
-                        ' the file.
+                        ' and counter doubles as the record number, so skipped records leave no gap
+                        ' in the file.
                         If col_201(datf, dati, resf, ud, title, kei_mat, reader) > 0 Then
-                            i += 1
-                            col_170(datf, dati, resf, ud, title, kei_mat, i, 1)
+                            counter += 1
+                            col_170(datf, dati, resf, ud, title, kei_mat, counter, 1)
                         End If
 
                     End If
@@ -70,14 +70,14 @@ Public Class CCol
 
             ' Any exception from reading or writing turns the whole result into 0, although
             ' records already written stay in the work file.
-            i = 0
+            counter = 0
             FileClose(1)
 
         End Try
 
         reader.Close()
 
-        col_200 = i
+        col_200 = counter
 
     End Function
 
@@ -87,7 +87,7 @@ Public Class CCol
                                         ByRef reader As Xml.XmlTextReader) As Integer
 
         Dim xax As String
-        Dim wxax As String
+        Dim value As String
         Dim nname As String
         Dim num As Integer
         Dim tpos As Integer = -1
@@ -130,64 +130,64 @@ Public Class CCol
                     End Select
                 ElseIf reader.NodeType = Xml.XmlNodeType.Text Then
 
-                    wxax = reader.Value
+                    value = reader.Value
 
                     ' nname holds the most recent element start, so text is filed under that name.
                     ' With tpos at -1, per-axis text is dropped.
                     Select Case nname
                         Case "Name"
-                            title = wxax
+                            title = value
                         Case "コンクリート材料"
-                            Call get_concrete_data(wxax, dati(14), datf(28))
+                            Call get_concrete_data(value, dati(14), datf(28))
                         Case "B"
                             ' Per-axis values sit in blocks of Dn: X uses datf 0 to 13 and Y uses
                             ' 14 to 27, so D in the Y place lands in datf(15).
                             If tpos <> -1 Then datf(tpos * Dn) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "D"
                             If tpos <> -1 Then datf(tpos * Dn + 1) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "Lf"
                             ' Some per-axis values use fixed X/Y pairs above the blocks: Lf 34-35,
                             ' ME 30-31, QE 32-33 and QS 44-45.
                             If tpos <> -1 Then datf(34 + tpos) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "NL"
                             If tpos <> -1 Then datf(tpos * Dn + 3) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "NE"
                             If tpos <> -1 Then datf(tpos * Dn + 4) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "ML"
                             If tpos <> -1 Then datf(tpos * Dn + 5) = _
-                                str_to_float(wxax)
+                                str_to_float(value)
                         Case "ME"
                             If tpos <> -1 Then datf(30 + tpos) = _
-                                                str_to_float(wxax)
+                                                str_to_float(value)
                         Case "MEd"
                             If tpos <> -1 Then datf(tpos * Dn + 6) = _
-                                                str_to_float(wxax)
+                                                str_to_float(value)
                         Case "QL"
                             If tpos <> -1 Then datf(tpos * Dn + 7) = _
-                                                str_to_float(wxax)
+                                                str_to_float(value)
                         Case "QE"
                             If tpos <> -1 Then datf(32 + tpos) = _
-                                                str_to_float(wxax)
+                                                str_to_float(value)
                         Case "主筋"
                             If tpos <> -1 Then
                                 If key_x = 0 Then
-                                    Call get_bar_data1(wxax, bar_d_c, 11, _
+                                    Call get_bar_data1(value, bar_d_c, 11, _
                                                         dati(tpos * Sn), num, _
                                                         dati(12))
                                 Else
-                                    Call get_bar_data1(wxax, bar_d_c, 11, _
+                                    Call get_bar_data1(value, bar_d_c, 11, _
                                                         dati(17 + tpos), num, _
                                                         dati(12))
                                 End If
                             End If
                         Case "HOOP"
                             If tpos <> -1 Then
-                                Call get_bar_data2(wxax, bar_d_c, 11, _
+                                Call get_bar_data2(value, bar_d_c, 11, _
                                                     dati(tpos * Sn + 1), _
                                                     dati(13), _
                                                     dati(tpos * Sn + 2))
@@ -195,7 +195,7 @@ Public Class CCol
                         Case "梁My上"
                             If tpos <> -1 Then
                                 datf(tpos * Dn + 9) = _
-                                    str_to_float(wxax)
+                                    str_to_float(value)
                                 ' A beam moment above 0.001 raises that axis's flag. A smaller
                                 ' value leaves the 0 from col_init.
                                 If datf(tpos * Dn + 9) > 0.001 Then
@@ -205,7 +205,7 @@ Public Class CCol
                         Case "梁My下"
                             If tpos <> -1 Then
                                 datf(tpos * Dn + 10) = _
-                                    str_to_float(wxax)
+                                    str_to_float(value)
                                 If datf(tpos * Dn + 10) > 0.001 Then
                                     dati(tpos * Sn + 5) = 1
                                 End If
@@ -213,21 +213,21 @@ Public Class CCol
                         Case "hd"
                             If tpos <> -1 Then
                                 datf(tpos * Dn + 11) = _
-                                    str_to_float(wxax)
+                                    str_to_float(value)
                             End If
                         Case "n"
                             If tpos <> -1 Then
                                 datf(tpos * Dn + 12) = _
-                                    str_to_float(wxax)
+                                    str_to_float(value)
                             End If
                         Case "軸力割増し"
                             If tpos <> -1 Then
                                 datf(tpos * Dn + 13) = _
-                                    str_to_float(wxax)
+                                    str_to_float(value)
                             End If
                         Case "QS"
                             If tpos <> -1 Then datf(44 + tpos) = _
-                                                str_to_float(wxax)
+                                                str_to_float(value)
                     End Select
 
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then

@@ -55,11 +55,11 @@ Public Class CColBaseA
         Dim ud(1) As Integer
         Dim title As String
         Dim kei_mat(10) As Integer          'Matrix Number
-        Dim col_base As Integer
+        Dim counter As Integer
         Dim reader As System.Xml.XmlTextReader
 
         'Get Matrix Number
-        col_base = 0
+        counter = 0
         reader = New System.Xml.XmlTextReader(XmlFileName)
         ' Define Extended RC-Win Variables
         ext_def()
@@ -79,9 +79,9 @@ Public Class CColBaseA
                             If col_201(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat, reader) > 0 Then
                                 ' Only records that reach their end tag are counted, so slot
                                 ' numbers in the work file stay contiguous.
-                                col_base = col_base + 1
+                                counter = counter + 1
                                 ' Output Column Data(Extended RC-Win)
-                                Call col_170(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat, col_base, 1)
+                                Call col_170(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat, counter, 1)
 
                             End If
                     End Select
@@ -90,11 +90,11 @@ Public Class CColBaseA
         Catch
             ' Any exception makes the whole read report 0, even though records already written
             ' stay in the file.
-            col_base = 0
+            counter = 0
             FileClose(1)
         End Try
         reader.Close()
-        Return col_base
+        Return counter
 
     End Function
 

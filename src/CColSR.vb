@@ -41,50 +41,50 @@ Public Class CColSR
         Dim datf1(Dn1max) As Single
         Dim datf2(1, 7) As Single
         Dim opt(Optmax) As Integer
-        Dim res(1, Rn) As Single
+        Dim resf(1, Rn) As Single
 
         Dim ud(1) As Integer
 
         Dim kei_mat() As Integer
-        Dim check As Integer
-        Dim data_title As String
+        Dim counter As Integer
+        Dim title As String
 
         ReDim kei_mat(10)
-        check = 0
+        counter = 0
 
-        Dim iReader As System.Xml.XmlTextReader = New System.Xml.XmlTextReader(XmlFileName)
+        Dim reader As System.Xml.XmlTextReader = New System.Xml.XmlTextReader(XmlFileName)
         ' Must run before col_170, which takes the record stride from the datsize set here.
         ext_def()
         get_kei_mat(kei_mat)
 
         Try
-            While iReader.Read()
-                If (iReader.NodeType = System.Xml.XmlNodeType.Element) Then
-                    If (iReader.Name = "Record") Then
+            While reader.Read()
+                If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
+                    If (reader.Name = "Record") Then
                         ' The arrays are reused for every record, so they are reset here.
                         ' Otherwise values absent from this record would carry over from the
                         ' previous one.
-                        col_init(datf1, datf2, dati1, dati2, res, opt, ud, data_title, kei_mat)
-                        If col_201(datf1, datf2, dati1, dati2, res, opt, ud, data_title, kei_mat, iReader) > 0 Then
+                        col_init(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat)
+                        If col_201(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat, reader) > 0 Then
                             ' Counted before writing, so the first record is number 1 and starts
                             ' at byte 1.
-                            check = check + 1
+                            counter = counter + 1
 
-                            col_170(datf1, datf2, dati1, dati2, res, opt, ud, data_title, kei_mat, check, 1)
+                            col_170(datf1, datf2, dati1, dati2, resf, opt, ud, title, kei_mat, counter, 1)
                         End If
                     End If
                 End If
             End While
 
         Catch
-            check = 0
+            counter = 0
             FileClose(1)
         End Try
 
         ' Runs after the Catch, so the file is released on read errors as well.
-        iReader.Close()
+        reader.Close()
 
-        col_200 = check
+        col_200 = counter
     End Function
 
     ''' <summary>
@@ -93,7 +93,7 @@ Public Class CColSR
     ''' </summary>
     Private Function col_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef opt() As Integer, ByRef ud() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
-        Dim xtext As String
+        Dim tagname As String
         Dim tmpval As String
         Dim n As Integer
         Dim child As Integer
@@ -112,8 +112,8 @@ Public Class CColSR
         Try
             While reader.Read()
                 If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
-                    xtext = reader.Name
-                    Select Case xtext
+                    tagname = reader.Name
+                    Select Case tagname
                         Case "形状"
                             opt(0) = GetIntAttr(reader, "ID")
                         Case "Place"
@@ -153,9 +153,9 @@ Public Class CColSR
                     End Select
                 ElseIf (reader.NodeType = System.Xml.XmlNodeType.Text) Then
                     tmpval = reader.Value
-                    ' Text is matched by xtext, the name of the most recent start tag. End tags do
+                    ' Text is matched by tagname, the name of the most recent start tag. End tags do
                     ' not clear it.
-                    Select Case xtext
+                    Select Case tagname
                         Case "Name"
                             title = tmpval
                         Case "B"

@@ -27,10 +27,10 @@ Public Class CCol_n
         Dim resf(Rn) As Single
         Dim resi(1) As Integer
         Dim title As String
-        Dim i As Integer
+        Dim counter As Integer
         Dim reader As Xml.XmlTextReader
 
-        i = 0
+        counter = 0
 
         reader = New Xml.XmlTextReader(XmlFileName)
         ' With no resolver, external DTDs and entities named in the input file are not fetched.
@@ -51,8 +51,8 @@ Public Class CCol_n
                         ' Only records that reached their closing tag are written, numbered
                         ' without gaps.
                         If col_n_201(datf1, datf2, dati, opt, resf, resi, title, reader) > 0 Then
-                            i += 1
-                            col_n_170(datf1, datf2, dati, opt, resf, resi, title, i, 1)
+                            counter += 1
+                            col_n_170(datf1, datf2, dati, opt, resf, resi, title, counter, 1)
                         End If
 
                     End If
@@ -65,14 +65,14 @@ Public Class CCol_n
 
             ' Any exception makes the result 0, though records already written stay in the work
             ' file.
-            i = 0
+            counter = 0
             FileClose(1)
 
         End Try
 
         reader.Close()
 
-        col_n_200 = i
+        col_n_200 = counter
 
     End Function
 
@@ -83,7 +83,7 @@ Public Class CCol_n
         Dim i As Integer
         Dim num As Integer
         Dim typ As Integer
-        Dim nname As String, xax As String, wxax As String
+        Dim nname As String, xax As String, value As String
         Dim tpos As Integer = -1
 
         Try
@@ -130,49 +130,49 @@ Public Class CCol_n
 
                     End Select
                 ElseIf reader.NodeType = Xml.XmlNodeType.Text Then
-                    wxax = reader.Value
+                    value = reader.Value
                     Select Case nname
                         Case "Name"
-                            title = wxax
+                            title = value
                         ' lkx, lky and lb are not per axis and are taken wherever they appear in
                         ' the record.
                         Case "lkx"
-                            datf1(0) = str_to_float(wxax)
+                            datf1(0) = str_to_float(value)
                         Case "lky"
-                            datf1(1) = str_to_float(wxax)
+                            datf1(1) = str_to_float(value)
                         Case "lb"
-                            datf1(2) = str_to_float(wxax)
+                            datf1(2) = str_to_float(value)
                         Case "充填コンクリート"
                             ' Empty text leaves the default 21 in datf1(19).
-                            If wxax <> "" Then
-                                Call get_concrete_data(wxax, num, datf1(19))
+                            If value <> "" Then
+                                Call get_concrete_data(value, num, datf1(19))
                             End If
                         ' The ID attribute was already stored in opt(0) at the element start. A
                         ' recognised material name here replaces it, and any other text keeps the
                         ' attribute value.
                         Case "鉄骨材料"
-                            If wxax = "STKR400" Then
+                            If value = "STKR400" Then
                                 opt(0) = 0
-                            ElseIf wxax = "STKR490" Then
+                            ElseIf value = "STKR490" Then
                                 opt(0) = 2
-                            ElseIf wxax = "STK400" Then
+                            ElseIf value = "STK400" Then
                                 opt(0) = 0
-                            ElseIf wxax = "STK490" Then
+                            ElseIf value = "STK490" Then
                                 opt(0) = 2
                             End If
                         Case "ウェブの有効率"
                             ' datf1(21) is the last single of the lower block written by
                             ' col_n_170.
-                            datf1(21) = str_to_float(wxax)
+                            datf1(21) = str_to_float(value)
                         Case "冷間成形角形鋼管の地震時応力割増率"
-                            datf1(22) = str_to_float(wxax)
+                            datf1(22) = str_to_float(value)
                         Case "l1"
-                            dati(5) = str_to_int(wxax, 0)
+                            dati(5) = str_to_int(value, 0)
                         Case "t"
-                            dati(6) = str_to_int(wxax, 0)
+                            dati(6) = str_to_int(value, 0)
                         Case "部材"
                             If tpos = 0 Then
-                                Call get_stl_memb(wxax, num, typ, datf2, 0)
+                                Call get_stl_memb(value, num, typ, datf2, 0)
                                 For i = 0 To MAX_SHAPE
                                     ' Maps the shape number from get_stl_memb to its index in
                                     ' DATA_TO_SNUM, so 13 gives 4. An unlisted number leaves
@@ -188,35 +188,35 @@ Public Class CCol_n
                             If tpos <> -1 Then
                                 ' X and Y values interleave in pairs from NL in 3-4 through QE in
                                 ' 17-18, so the Y value of ML上 lands in datf1(8).
-                                datf1(3 + tpos) = str_to_float(wxax)
+                                datf1(3 + tpos) = str_to_float(value)
                             End If
                         Case "NE"
                             If tpos <> -1 Then
-                                datf1(5 + tpos) = str_to_float(wxax)
+                                datf1(5 + tpos) = str_to_float(value)
                             End If
                         Case "ML上"
                             If tpos <> -1 Then
-                                datf1(7 + tpos) = str_to_float(wxax)
+                                datf1(7 + tpos) = str_to_float(value)
                             End If
                         Case "ML下"
                             If tpos <> -1 Then
-                                datf1(9 + tpos) = str_to_float(wxax)
+                                datf1(9 + tpos) = str_to_float(value)
                             End If
                         Case "ME上"
                             If tpos <> -1 Then
-                                datf1(11 + tpos) = str_to_float(wxax)
+                                datf1(11 + tpos) = str_to_float(value)
                             End If
                         Case "ME下"
                             If tpos <> -1 Then
-                                datf1(13 + tpos) = str_to_float(wxax)
+                                datf1(13 + tpos) = str_to_float(value)
                             End If
                         Case "QL"
                             If tpos <> -1 Then
-                                datf1(15 + tpos) = str_to_float(wxax)
+                                datf1(15 + tpos) = str_to_float(value)
                             End If
                         Case "QE"
                             If tpos <> -1 Then
-                                datf1(17 + tpos) = str_to_float(wxax)
+                                datf1(17 + tpos) = str_to_float(value)
                             End If
                     End Select
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then

@@ -33,45 +33,45 @@ Public Class CPanel
     Function panel_200() As Integer
         Dim datf(Dnmax) As Single
         Dim dati(Snmax) As Integer
-        Dim xx(Rnmax) As Single
+        Dim resf(Rnmax) As Single
 
-        Dim data_title As String
+        Dim title As String
         Dim kei_mat() As Integer
-        Dim check As Integer
+        Dim counter As Integer
 
         ReDim kei_mat(10)
-        check = 0
+        counter = 0
 
-        Dim iReader As System.Xml.XmlTextReader = New System.Xml.XmlTextReader(XmlFileName)
+        Dim reader As System.Xml.XmlTextReader = New System.Xml.XmlTextReader(XmlFileName)
         ' datsize is shared and both classes set it, so each must call its own ext_def before
         ' writing.
         ext_def()
         get_kei_mat(kei_mat)
 
         Try
-            While iReader.Read()
-                If (iReader.NodeType = System.Xml.XmlNodeType.Element) Then
-                    If (iReader.Name = "Record") Then
-                        panel_init(datf, dati, xx, data_title, kei_mat)
-                        If panel_201(datf, dati, xx, data_title, kei_mat, iReader) > 0 Then
-                            check = check + 1
-                            panel_170(datf, dati, xx, data_title, kei_mat, check, 1)
+            While reader.Read()
+                If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
+                    If (reader.Name = "Record") Then
+                        panel_init(datf, dati, resf, title, kei_mat)
+                        If panel_201(datf, dati, resf, title, kei_mat, reader) > 0 Then
+                            counter = counter + 1
+                            panel_170(datf, dati, resf, title, kei_mat, counter, 1)
                         End If
                     End If
                 End If
             End While
         Catch
-            check = 0
+            counter = 0
             FileClose(1)
         End Try
 
-        iReader.Close()
-        panel_200 = check
+        reader.Close()
+        panel_200 = counter
     End Function
 
     Private Function panel_201(ByRef datf() As Single, ByRef dati() As Integer, ByRef resf() As Single, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
-        Dim xubuf_cmp As String
+        Dim tagname As String
         Dim pos As Integer = 0
         Dim xtext As String
         ' type is 1 to 4 inside the left beam, right beam, lower column and upper column tags, and
@@ -81,8 +81,8 @@ Public Class CPanel
         Try
             While reader.Read()
                 If (reader.NodeType = System.Xml.XmlNodeType.Element) Then
-                    xubuf_cmp = reader.Name
-                    Select Case xubuf_cmp
+                    tagname = reader.Name
+                    Select Case tagname
                         Case "接合部の形式"
                             dati(0) = GetIntAttr(reader, "ID")
                         Case TAG_NAME1
@@ -97,7 +97,7 @@ Public Class CPanel
                 ElseIf (reader.NodeType = System.Xml.XmlNodeType.Text) Then
                     xtext = reader.Value
 
-                    Select Case xubuf_cmp
+                    Select Case tagname
                         Case "Name"
                             title = xtext
                         Case "B"

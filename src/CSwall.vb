@@ -59,8 +59,8 @@ Public Class CSwall
 
     ''' <summary>
     ''' Reads up to the end of the current Record. Text goes by the name of the latest start
-    ''' element. colum and hoop_dir tell which column or bar direction it belongs to, and B, D, HOOP
-    ''' or 配筋 text outside such a scope is ignored.
+    ''' element. column and hoop_dir tell which column or bar direction it belongs to, and B, D,
+    ''' HOOP or 配筋 text outside such a scope is ignored.
     ''' </summary>
     Private Function swall_201( _
         ByRef datf() As Single, _
@@ -72,7 +72,7 @@ Public Class CSwall
     ) As Integer
         Dim readerData As String
         Dim readerNode As String
-        Dim colum As Integer = -1
+        Dim column As Integer = -1
         Dim hoop_dir As Integer = -1
         Dim bar_dir As String()
         Dim dummy As Integer
@@ -88,9 +88,9 @@ Public Class CSwall
                     readerNode = reader.Name
                     Select Case readerNode
                         Case "左の柱"
-                            colum = 0
+                            column = 0
                         Case "右の柱"
-                            colum = 1
+                            column = 1
                         Case "Q2"
                             ' These values come from attributes on the start element. Their text
                             ' is not used.
@@ -130,16 +130,16 @@ Public Class CSwall
                             Call get_bar_data2(readerData, kei, 9, dummy, dati(0), dati(1))
                         Case "B"
                             '柱幅
-                            If colum <> -1 Then datf(6 + 2 * colum) = str_to_float(readerData)
+                            If column <> -1 Then datf(6 + 2 * column) = str_to_float(readerData)
                         Case "D"
                             '柱せい
-                            If colum <> -1 Then datf(7 + 2 * colum) = str_to_float(readerData)
+                            If column <> -1 Then datf(7 + 2 * column) = str_to_float(readerData)
                         Case "HOOP"
                             '柱帯筋
-                            If colum <> -1 Then
+                            If column <> -1 Then
                                 ' The left column fills dati(8..10) and the right column fills
                                 ' dati(11..13), matching the 2, 1, 100 defaults in swall_init.
-                                Call get_bar_data2(readerData, bar_d_c, 11, dati(8 + 3 * colum), dati(9 + 3 * colum), dati(10 + 3 * colum))
+                                Call get_bar_data2(readerData, bar_d_c, 11, dati(8 + 3 * column), dati(9 + 3 * column), dati(10 + 3 * column))
                             End If
                         Case "配筋"
                             If hoop_dir <> -1 Then
@@ -153,7 +153,7 @@ Public Class CSwall
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
                     '終了要素
                     If reader.Name = "左の柱" Or reader.Name = "右の柱" Then
-                        colum = -1
+                        column = -1
                     ElseIf reader.Name = bar_dir(0) Or reader.Name = bar_dir(1) Or reader.Name = bar_dir(2) Then
                         hoop_dir = -1
                     ElseIf reader.Name = "Record" Then

@@ -47,7 +47,7 @@ Public Class CWallSR
     End Function
 
     ''' <summary>
-    ''' colum marks the columns, girder marks the beams (upper 0, lower 1), and reinf marks 内蔵ブレース
+    ''' column marks the columns, girder marks the beams (upper 0, lower 1), and reinf marks 内蔵ブレース
     ''' 0, 内蔵鉄板 1 and the opening bars 2 and 3. Closing any of these clears all three flags, so
     ''' after an inner element closes, the outer scope is unset too.
     ''' </summary>
@@ -65,7 +65,7 @@ Public Class CWallSR
         Dim dummy As Integer
         Dim idx As Integer
         Dim stl(7) As Single
-        Dim colum As Integer = -1
+        Dim column As Integer = -1
         Dim girder As Integer = -1
         Dim reinf As Integer = -1
         Try
@@ -75,9 +75,9 @@ Public Class CWallSR
                     readerNode = reader.Name
                     Select Case readerNode
                         Case "左の柱"
-                            colum = 0
+                            column = 0
                         Case "右の柱"
-                            colum = 1
+                            column = 1
                         Case "上の梁"
                             girder = 0
                         Case "下の梁"
@@ -133,9 +133,9 @@ Public Class CWallSR
                             Call get_bar_data2(readerData, kei, 8, dummy, dati(0), dati(1))
                         Case "B"
                             '柱幅
-                            If colum <> -1 Then
+                            If column <> -1 Then
                                 ' The column scope is tested first, so it wins if both are set.
-                                datf(6 + 2 * colum) = str_to_float(readerData)
+                                datf(6 + 2 * column) = str_to_float(readerData)
                                 '梁幅
                             ElseIf girder <> -1 Then
                                 ' girder 0 fills datf(12) and datf(13). girder 1 fills datf(14)
@@ -144,18 +144,18 @@ Public Class CWallSR
                             End If
                         Case "D"
                             '柱せい
-                            If colum <> -1 Then
-                                datf(7 + 2 * colum) = str_to_float(readerData)
+                            If column <> -1 Then
+                                datf(7 + 2 * column) = str_to_float(readerData)
                                 '梁せい
                             ElseIf girder <> -1 Then
                                 datf(13 + 2 * girder) = str_to_float(readerData)
                             End If
                         Case "HOOP"
                             '柱帯筋
-                            If colum <> -1 Then
+                            If column <> -1 Then
                                 ' The first output is dropped, so dati(8) and dati(11) keep their
                                 ' default of 2.
-                                Call get_bar_data2(readerData, bar_d_c, 10, dummy, dati(9 + 3 * colum), dati(10 + 3 * colum))
+                                Call get_bar_data2(readerData, bar_d_c, 10, dummy, dati(9 + 3 * column), dati(10 + 3 * column))
                             End If
                         Case "ST"
                             '梁帯筋
@@ -166,13 +166,13 @@ Public Class CWallSR
                             End If
                         Case "鉄骨"
                             '柱鉄骨
-                            If colum <> -1 Then
+                            If column <> -1 Then
                                 ' Only the first four of the eight stl values are kept. For
                                 ' example, the right column with idx 2 goes to datf(21 + 4 + 2) =
                                 ' datf(27).
                                 get_stl_memb(readerData, dummy, count, stl, 1)
                                 For idx = 0 To 3
-                                    datf(21 + 4 * colum + idx) = stl(idx)
+                                    datf(21 + 4 * column + idx) = stl(idx)
                                 Next
                                 '梁鉄骨
                             ElseIf girder <> -1 Then
@@ -185,10 +185,10 @@ Public Class CWallSR
                             End If
                         Case "b"
                             '柱鉄骨有効幅
-                            If colum <> -1 Then
+                            If column <> -1 Then
                                 ' The left column fills datf(37) and the right column fills
                                 ' datf(38).
-                                datf(37 + colum) = str_to_float(readerData)
+                                datf(37 + column) = str_to_float(readerData)
                             End If
                         Case "A"
                             '内蔵ブレース断面積
@@ -211,7 +211,7 @@ Public Class CWallSR
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
                     '終了要素
                     If reader.Name = "左の柱" Or reader.Name = "右の柱" Or reader.Name = "上の梁" Or reader.Name = "下の梁" Or reader.Name = "内蔵ブレース" Or reader.Name = "内蔵鉄板" Or reader.Name = "開口補強筋-縦" Or reader.Name = "開口補強筋-横" Then
-                        colum = -1
+                        column = -1
                         girder = -1
                         reinf = -1
                     ElseIf reader.Name = "Record" Then

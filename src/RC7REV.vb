@@ -81,11 +81,11 @@ Public Class CBase_s
 		Dim i As Integer
 		Dim fshapenumber, fshapetype As Integer
 		Dim tDatF As Single() = New Single(7) {}
-		Dim no_recused As Integer
+		Dim section As Integer
 
 		Try
 			' 0 べーす or その他（コンクリート=4, アンカー=1, プレート=2 リブ=3)
-			no_recused = 0
+			section = 0
 			Do While reader.Read()
 				If reader.NodeType = System.Xml.XmlNodeType.Element Then
 					gNode = reader.Name
@@ -94,13 +94,13 @@ Public Class CBase_s
 					ElseIf gNode = "鉄骨材料" Then
 						dati(15) = GetIntAttr(reader, "ID")
 					ElseIf gNode = "アンカーボルト" Then
-						no_recused = 1
+						section = 1
 					ElseIf gNode = "ベースプレート" Then
-						no_recused = 2
+						section = 2
 					ElseIf gNode = "リブプレート" Then
-						no_recused = 3
+						section = 3
 					ElseIf gNode = "コンクリート" Then
-						no_recused = 4
+						section = 4
 					ElseIf gNode = "せん断耐力" Then
 						dati(12) = GetIntAttr(reader, "Method")
 					ElseIf gNode = "終局耐力" Then
@@ -133,64 +133,64 @@ Public Class CBase_s
 						Next
 					ElseIf gNode = "径" Then
 						' アンカーボルト径
-						If no_recused = 1 Then
+						If section = 1 Then
 							dati(3) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "F" Then
-						If no_recused = 1 Then
+						If section = 1 Then
 							datf(0) = str_to_float(data)
-						ElseIf no_recused = 2 Then
+						ElseIf section = 2 Then
 							datf(1) = str_to_float(data)
 						End If
 					ElseIf gNode = "L" Then
 						' アンカーボルトの長さ
-						If no_recused = 1 Then
+						If section = 1 Then
 							addi(5) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "A" Then
-						If no_recused = 1 Then
+						If section = 1 Then
 							datf(12) = str_to_float(data)
 						End If
 					ElseIf gNode = "t" Then
 						' UB-1 は厚さ
-						If no_recused = 2 Then
+						If section = 2 Then
 							dati(4) = str_to_int(data, 0)
-						ElseIf no_recused = 3 Then
+						ElseIf section = 3 Then
 							dati(10) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "D" Then
 						' SR-1 は厚さ
-						If no_recused = 2 Then
+						If section = 2 Then
 							dati(5) = str_to_int(data, 0)
 							' コンクリートの全幅
-						ElseIf no_recused = 4 Then
+						ElseIf section = 4 Then
 							datf(8) = str_to_float(data)
 						End If
 					ElseIf gNode = "B" Then
 						' UB-2 は幅
-						If no_recused = 2 Then
+						If section = 2 Then
 							dati(6) = str_to_int(data, 0)
 							' コンクリートの全せいブ
-						ElseIf no_recused = 4 Then
+						ElseIf section = 4 Then
 							datf(7) = str_to_float(data)
 						End If
 					ElseIf gNode = "a" Then
 						' UB-3, UB-4 は定着長さ
-						If no_recused = 2 Then
+						If section = 2 Then
 							dati(7) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "g" Then
 						' VR-1 は定着長さ
-						If no_recused = 2 Then
+						If section = 2 Then
 							dati(8) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "h" Then
 						' VR-1 は定着長さ
-						If no_recused = 3 Then
+						If section = 3 Then
 							dati(11) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "材料" Then
-						If no_recused = 4 Then
+						If section = 4 Then
 							get_concrete_data(data, fshapenumber, datf(2))
 						End If
 					ElseIf gNode = "NL" Then
@@ -210,7 +210,7 @@ Public Class CBase_s
 					' next one. An empty element such as <アンカーボルト/> yields no EndElement, so
 					' its section stays selected until another one opens.
 					If gNode = "アンカーボルト" Or gNode = "ベースプレート" Or gNode = "リブプレート" Or gNode = "コンクリート" Then
-						no_recused = 0
+						section = 0
 					ElseIf gNode = "Record" Then
 						' Reaching </Record> is the only way to return 1. If the document ends
 						' first or anything throws, flg stays 0 and the record is neither
@@ -445,35 +445,35 @@ Public Class CBase_u
 		Dim flg As Integer
 		Dim fshapenumber, fshapetype As Integer
 		Dim tDatF As Single() = New Single(7) {}
-		Dim TempNamei As String() = New String(MAX_BAR) {}
-		Dim no_recused As Integer
+		Dim bar_d As String() = New String(MAX_BAR) {}
+		Dim section As Integer
 
 		' 鉄筋異配列設定、、、この場所に書くと文字配列の再生成にかかる
 		' 要素名の設定
 		For i = 0 To MAX_BAR
 			' Builds the names D10 through D41 from bar_n, so ext_def must run first, as
-			' base_u_200 does. TempNamei has upper bound MAX_BAR.
-			TempNamei(i) = "D" & bar_n(i)
+			' base_u_200 does. bar_d has upper bound MAX_BAR.
+			bar_d(i) = "D" & bar_n(i)
 		Next
 
-		no_recused = 0
+		section = 0
 		Try
 			Do While reader.Read()
 				If reader.NodeType = System.Xml.XmlNodeType.Element Then
 					gNode = reader.Name
 					If gNode = "鉄骨柱" Then
-						no_recused = 1
+						section = 1
 					ElseIf gNode = "ベースプレート" Then
-						no_recused = 2
+						section = 2
 					ElseIf gNode = "アンカーボルト" Then
-						no_recused = 3
+						section = 3
 					ElseIf gNode = "コンクリート柱" Then
-						no_recused = 4
+						section = 4
 					ElseIf gNode = "鉄骨材料" Then
 						dati1(6) = GetIntAttr(reader, "ID")
 					ElseIf gNode = "種別" Then
 						' 種別 counts only inside コンクリート柱.
-						If no_recused = 4 Then
+						If section = 4 Then
 							dati1(5) = GetIntAttr(reader, "ID")
 						End If
 					End If
@@ -483,7 +483,7 @@ Public Class CBase_u
 					If gNode = "Name" Then
 						title = data
 					ElseIf gNode = "部材" Then
-						If no_recused = 1 Then
+						If section = 1 Then
 							get_stl_memb(data, fshapenumber, fshapetype, tDatF, 0)
 							dati2(3) = fshapetype
 							' Stores the position of the shape number in DATA_TO_SNUM, so 13
@@ -500,51 +500,51 @@ Public Class CBase_u
 							Next
 						End If
 					ElseIf gNode = "Hd" Then
-						If no_recused = 1 Then
+						If section = 1 Then
 							datf1(6) = str_to_float(data)
 						End If
 					ElseIf gNode = "B" Then
-						If no_recused = 2 Then
+						If section = 2 Then
 							datf1(7) = str_to_float(data)
-						ElseIf no_recused = 4 Then
+						ElseIf section = 4 Then
 							datf1(0) = str_to_float(data)
 						End If
 					ElseIf gNode = "D" Then
-						If no_recused = 2 Then
+						If section = 2 Then
 							datf1(8) = str_to_float(data)
-						ElseIf no_recused = 4 Then
+						ElseIf section = 4 Then
 							datf1(1) = str_to_float(data)
 						End If
 					ElseIf gNode = "間隔" Then
-						If no_recused = 3 Then
+						If section = 3 Then
 							datf1(9) = str_to_float(data)
 						End If
 					ElseIf gNode = "引張側の本数" Then
-						If no_recused = 3 Then
+						If section = 3 Then
 							dati1(0) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "全本数" Then
-						If no_recused = 3 Then
+						If section = 3 Then
 							dati1(1) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "径" Then
-						If no_recused = 3 Then
+						If section = 3 Then
 							dati1(2) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "F" Then
-						If no_recused = 3 Then
+						If section = 3 Then
 							dati1(3) = str_to_int(data, 0)
 						End If
 					ElseIf gNode = "コンクリート材料" Then
-						If no_recused = 4 Then
+						If section = 4 Then
 							get_concrete_data(data, fshapenumber, datf1(15))
 						End If
 					ElseIf gNode = "HOOP" Then
-						If no_recused = 4 Then
-							get_bar_data2(data, TempNamei, MAX_BAR, fshapenumber, dati1(7), dati1(4))
+						If section = 4 Then
+							get_bar_data2(data, bar_d, MAX_BAR, fshapenumber, dati1(7), dati1(4))
 						End If
 					ElseIf gNode = "HOOP筋材料" Then
-						If no_recused = 4 Then
+						If section = 4 Then
 							dati1(8) = get_list_index(data, bar_mat, 2)
 						End If
 					ElseIf gNode = "NL" Then
@@ -563,7 +563,7 @@ Public Class CBase_u
 					' 終了タグ
 					gNode = reader.Name
 					If gNode = "鉄骨柱" Or gNode = "ベースプレート" Or gNode = "アンカーボルト" Or gNode = "コンクリート柱" Then
-						no_recused = 0
+						section = 0
 					ElseIf gNode = "Record" Then
 						flg = 1
 						Exit Do
