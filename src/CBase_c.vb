@@ -108,13 +108,13 @@ Public Class CBase_c
                     name = reader.Name
 
                     Select Case name
-                        Case Is = "杭本数"
+                        Case "杭本数"
 
                             ' Attributes are read at the start tag, before that element's text
                             ' arrives.
                             dati2(4) = GetIntAttr(reader, "ID")
 
-                        Case Is = "コンクリート材料"
+                        Case "コンクリート材料"
 
                             ' The same tag is matched again below for its text: attribute γ goes
                             ' to datf(21), and the text goes to datf(20) through
@@ -127,96 +127,96 @@ Public Class CBase_c
                     data = reader.Value
 
                     Select Case name
-                        Case Is = "Name"
+                        Case "Name"
 
                             title = data
 
-                        Case Is = "杭径"
+                        Case "杭径"
 
                             datf(0) = str_to_float(data)
 
-                        Case Is = "NL"
+                        Case "NL"
 
                             datf(2) = str_to_float(data)
 
-                        Case Is = "NE"
+                        Case "NE"
 
                             datf(3) = str_to_float(data)
 
-                        Case Is = "Px"
+                        Case "Px"
 
                             datf(4) = str_to_float(data)
 
-                        Case Is = "Ex"
+                        Case "Ex"
 
                             datf(5) = str_to_float(data)
 
-                        Case Is = "Py"
+                        Case "Py"
 
                             datf(6) = str_to_float(data)
 
-                        Case Is = "Ey"
+                        Case "Ey"
 
                             datf(7) = str_to_float(data)
 
-                        Case Is = "Ax"
+                        Case "Ax"
 
                             datf(8) = str_to_float(data)
 
-                        Case Is = "Ay"
+                        Case "Ay"
 
                             datf(9) = str_to_float(data)
 
-                        Case Is = "D1"
+                        Case "D1"
 
                             datf(10) = str_to_float(data)
 
-                        Case Is = "D2"
+                        Case "D2"
 
                             datf(11) = str_to_float(data)
 
-                        Case Is = "dt"
+                        Case "dt"
 
                             datf(12) = str_to_float(data)
 
-                        Case Is = "Df"
+                        Case "Df"
 
                             datf(13) = str_to_float(data)
 
-                        Case Is = "MLx"
+                        Case "MLx"
 
                             datf(14) = str_to_float(data)
 
-                        Case Is = "MEx"
+                        Case "MEx"
 
                             datf(15) = str_to_float(data)
 
-                        Case Is = "MLy"
+                        Case "MLy"
 
                             datf(16) = str_to_float(data)
 
-                        Case Is = "MEy"
+                        Case "MEy"
 
                             datf(17) = str_to_float(data)
 
-                        Case Is = "ex"
+                        Case "ex"
 
                             datf(18) = str_to_float(data)
 
-                        Case Is = "ey"
+                        Case "ey"
 
                             datf(19) = str_to_float(data)
 
-                        Case Is = "設計配筋-X"
+                        Case "設計配筋-X"
 
                             ' i1 is a scratch output and its value is not kept.
                             Call get_bar_data1(data, bar_d_c, 11, dati1(0), i1, dati2(1))
 
-                        Case Is = "設計配筋-Y"
+                        Case "設計配筋-Y"
 
                             Call get_bar_data1(data, bar_d_c, 11, dati1(1), i1, dati2(2))
 
-                        Case Is = "コンクリート材料"
+                        Case "コンクリート材料"
 
                             Call get_concrete_data(data, i1, datf(20))
 

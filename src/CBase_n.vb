@@ -116,19 +116,19 @@ Public Class CBase_n
                     name = reader.Name
 
                     Select Case name
-                        Case Is = "鉄骨部材"
+                        Case "鉄骨部材"
 
                             section = 1
 
-                        Case Is = "ベースプレート"
+                        Case "ベースプレート"
 
                             section = 2
 
-                        Case Is = "アンカーボルト"
+                        Case "アンカーボルト"
 
                             section = 3
 
-                        Case Is = "根巻き柱"
+                        Case "根巻き柱"
 
                             section = 4
                     End Select
@@ -137,11 +137,11 @@ Public Class CBase_n
                     data = reader.Value
 
                     Select Case name
-                        Case Is = "Name"
+                        Case "Name"
 
                             title = data
 
-                        Case Is = "B"
+                        Case "B"
                             If section = 1 Then     'H断面:幅
                                 dati(0) = str_to_int(data, 0)
                             ElseIf section = 2 Then 'BaseP:幅
@@ -150,7 +150,7 @@ Public Class CBase_n
                                 datf(0) = str_to_float(data)
                             End If
 
-                        Case Is = "D"
+                        Case "D"
                             If section = 1 Then     'H断面:せい
                                 dati(12) = str_to_int(data, 0)
                             ElseIf section = 2 Then 'BaseP:せい
@@ -159,65 +159,65 @@ Public Class CBase_n
                                 datf(11) = str_to_float(data)
                             End If
 
-                        Case Is = "F"
+                        Case "F"
                             If section = 3 Then
                                 datf(7) = str_to_float(data)     'ボルト材料基準強度(N/mm2)
                             End If
 
-                        Case Is = "径"
+                        Case "径"
                             If section = 3 Then
                                 dati(4) = str_to_int(data, 0)      'ボルト径
                             End If
 
-                        Case Is = "本数"
+                        Case "本数"
                             If section = 3 Then
                                 dati(14) = str_to_int(data, 0)     'ボルト本数
                             End If
 
-                        Case Is = "コンクリート材料"
+                        Case "コンクリート材料"
                             If section = 4 Then
                                 ' iWork is a scratch output and its value is not kept.
                                 Call get_concrete_data(data, iWork, datf(9))    '根巻き柱：コンクリート材料
                             End If
 
-                        Case Is = "H"
+                        Case "H"
                             If section = 4 Then
                                 datf(1) = str_to_float(data)                '根巻き柱：H
                             End If
 
-                        Case Is = "主筋"
+                        Case "主筋"
                             If section = 4 Then
                                 Call get_bar_data1(data, bar_d, MAX_BAR, dati(5), iKaisu, dati(7))    '根巻き柱：主筋
 
                             End If
 
-                        Case Is = "主筋材料"
+                        Case "主筋材料"
                             If section = 4 Then
                                 dati(9) = get_list_index(data, bar_mat, 2)  '根巻き柱：主筋材料インデックス
                             End If
 
 
-                        Case Is = "HOOP"
+                        Case "HOOP"
                             If section = 4 Then
                                 Call get_bar_data2(data, bar_d, MAX_BAR, iWork, dati(8), dati(6))              '根巻き柱：HOOP
                             End If
 
-                        Case Is = "HOOP筋材料"
+                        Case "HOOP筋材料"
                             If section = 4 Then
                                 dati(10) = get_list_index(data, bar_mat, 2)  '根巻き柱：HOOP筋材料インデックス
                             End If
 
                         ' NL, NE, MS and QS are taken in any section.
-                        Case Is = "NL"
+                        Case "NL"
                             datf(2) = str_to_float(data)
 
-                        Case Is = "NE"
+                        Case "NE"
                             datf(10) = str_to_float(data)
 
-                        Case Is = "MS"
+                        Case "MS"
                             datf(3) = str_to_float(data)
 
-                        Case Is = "QS"
+                        Case "QS"
                             datf(4) = str_to_float(data)
 
                     End Select
@@ -228,13 +228,13 @@ Public Class CBase_n
 
                         ' Closing a section clears it, so B or D tags that follow outside a
                         ' section are ignored.
-                        Case Is = "鉄骨部材", "ベースプレート", "アンカーボルト", "根巻き柱"
+                        Case "鉄骨部材", "ベースプレート", "アンカーボルト", "根巻き柱"
 
                             section = 0
 
                         ' Only a Record end tag returns 1. An exception other than an XML error
                         ' returns 0, and that record is not written.
-                        Case Is = "Record"
+                        Case "Record"
                             base_n_201 = 1
                             Exit Function
 

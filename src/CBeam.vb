@@ -228,8 +228,6 @@ Public Class CBeam
                         Case "ST"
                             If pos <> -1 Then RC6Mod.get_bar_data2(value, RC6Mod.bar_d_c, 11, _
                                         dati(pos * Sn + 4), dati(19), dati(pos * Sn + 5))
-                        Case "MEd"
-                            If pos <> -1 Then datf(pos * Dn + 4) = RC6Mod.str_to_float(value)
 
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then

@@ -308,7 +308,7 @@ Public Class CBeamSR
                         posi = -1
                     ElseIf reader.Name = "Record" Then
                         '書き込み
-                        Return (1)
+                        Return 1
                     End If
 
                 End If
@@ -323,7 +323,7 @@ Public Class CBeamSR
 
         'NOーDATA
 
-        Return (0)
+        Return 0
 
     End Function
 
@@ -408,7 +408,7 @@ Public Class CBeamSR
         Next i
 
         ' resf is written although beam_201 never fills it, so it holds the zeros from beam_init.
-        For i = 0 To MAX_POS Step 1
+        For i = 0 To MAX_POS
             For j = 0 To Rn
                 FilePut(1, resf(i, j))
             Next j
@@ -489,7 +489,7 @@ Public Class CBeamSR
                 datf2(i, j) = 0.0
             Next j
         Next i
-        For i = 0 To Sn2 Step 1
+        For i = 0 To Sn2
             dati2(i) = 0
         Next i
 

@@ -120,21 +120,17 @@ Public Class CBeam_n
                                 ' dati(0..2) hold the shape index and dati(3..5) hold size_count,
                                 ' one per place: left end, centre, right end.
                                 dati(PlaceID + 3) = size_count
-                                i = 0
                                 ' Finds the shape index whose code matches. If none matches,
                                 ' dati(PlaceID) keeps its default of 0.
-                                While i <= MAX_SHAPE
+                                For i = 0 To MAX_SHAPE
                                     If shape = DATA_TO_SNUM(i) Then
                                         dati(PlaceID) = i
-                                        Exit While
+                                        Exit For
                                     End If
-                                    i = i + 1
-                                End While
-                                i = 0
-                                While i <= 7
+                                Next
+                                For i = 0 To 7
                                     datf2(PlaceID, i) = sizes(i)
-                                    i = i + 1
-                                End While
+                                Next
                             End If
                         Case "ML"
                             If PlaceID <> -1 Then

@@ -10,21 +10,21 @@ Public Class CColBaseA
 
     ' Defined Data Number
 
-    Private Const Dn1 As Integer = &HE          'Number of Data (Real)
+    Private Const Dn1 As Integer = 14           'Number of Data (Real)
     ''' <summary>
     ''' datf1 layout: X uses 0..13 and Y uses 14..27 (offset Dn1), with concrete at 28 and cover at
     ''' 29.
     ''' </summary>
-    Private Const Dn1max As Integer = &H25      'Max. Number of Data  (Expanded in L110)
-    Private Const Dn1maxOld As Integer = &H1B   'Max. Number of Data  (until L95)
+    Private Const Dn1max As Integer = 37        'Max. Number of Data  (Expanded in L110)
+    Private Const Dn1maxOld As Integer = 27     'Max. Number of Data  (until L95)
     Private Const Sn1 As Integer = 6            'Number of Data (Short)
-    Private Const Sn1max As Integer = &HB       'Max. Number of Data  (Expanded in L110)
+    Private Const Sn1max As Integer = 11        'Max. Number of Data  (Expanded in L110)
     Private Const Sn2 As Integer = 5            'Number of Section Data
-    Private Const Optmax As Integer = &HF       'Number of Option Data (Increased in L50)
-    Private Const Rn As Integer = &H23          'Number of Reslt Data
+    Private Const Optmax As Integer = 15        'Number of Option Data (Increased in L50)
+    Private Const Rn As Integer = 35            'Number of Reslt Data
     Private Const LOAD_IND As Integer = 10
-    Private Const DATA_BYTE_OLD As Integer = &H26B
-    Private Const DATA_BYTE As Integer = &H289
+    Private Const DATA_BYTE_OLD As Integer = 619
+    Private Const DATA_BYTE As Integer = 649
 
     ' Fixed Value
     Private Const UNT1 As Single = 0.001
@@ -386,14 +386,14 @@ Public Class CColBaseA
             Next j
         Next i
 
-        For i = 0 To Sn1max Step 1
+        For i = 0 To Sn1max
             ' Each integer is narrowed to a 2-byte Short, and a value outside -32768..32767 raises
             ' an overflow.
             dati = dati1(i)
             FilePut(1, dati)
         Next i
 
-        For i = 0 To Sn2 Step 1
+        For i = 0 To Sn2
             dati = dati2(i)
             FilePut(1, dati)
         Next i
@@ -436,7 +436,7 @@ Public Class CColBaseA
         'Concrete Strength
         datf1(28) = 21.0
         datf1(29) = 40.0
-        For i = 0 To Sn1max Step 1
+        For i = 0 To Sn1max
             ' Slots 0, 1, 6 and 7 (index Mod 6 below 2) start at 2, and the rest start at 0.
             If (i Mod Sn1) < 2 Then
                 dati1(i) = 2
@@ -463,7 +463,7 @@ Public Class CColBaseA
         opt(6) = 4
         opt(9) = 20
 
-        For i = 0 To 1 Step 1
+        For i = 0 To 1
             For j = 0 To Rn
                 resf(i, j) = 0.0
             Next j

@@ -386,11 +386,9 @@ Public Class CColSR
 
         ' The shared values 37 down to 28 are written first, in reverse, then the per-direction
         ' values 0 to 27. Anything reading the file has to follow the same order.
-        i = Dn1max
-        While (i >= 28)
+        For i = Dn1max To Dn1maxOld + 1 Step -1
             FilePut(1, datf1(i))
-            i -= 1
-        End While
+        Next
 
         For i = 0 To Dn1maxOld
             FilePut(1, datf1(i))

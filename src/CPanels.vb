@@ -113,7 +113,7 @@ Public Class CPanel_s
             FileClose(1)
         End Try
         reader.Close()
-        Return (n)
+        Return n
     End Function
 
     ''' <summary>
@@ -455,7 +455,7 @@ Public Class CPanelSR
             FileClose(1)
         End Try
         reader.Close()
-        Return (n)
+        Return n
     End Function
 
     Private Function panel_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf() As Single, ByRef opt() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As Xml.XmlTextReader) As Integer
