@@ -58,48 +58,48 @@ Public Class CBeamF
                 If reader.NodeType = XmlNodeType.Element Then
                     curr_name = reader.Name
                 ElseIf reader.NodeType = XmlNodeType.Text Then
-                    Dim wv As String = reader.Value
+                    Dim value As String = reader.Value
                     Select Case curr_name
                         Case "Name"
-                            title = wv
+                            title = value
 
                         Case "B"
-                            datf(0) = str_to_float(wv)
+                            datf(0) = str_to_float(value)
                         Case "D"
-                            datf(1) = str_to_float(wv)
+                            datf(1) = str_to_float(value)
                         Case "L"
-                            datf(5) = str_to_float(wv)
+                            datf(5) = str_to_float(value)
                         Case "検定位置"
-                            datf(8) = str_to_float(wv)
+                            datf(8) = str_to_float(value)
 
 
                         Case "端部ML"
-                            datf(2) = str_to_float(wv)
+                            datf(2) = str_to_float(value)
                         Case "端部ME"
-                            datf(4) = str_to_float(wv)
+                            datf(4) = str_to_float(value)
                         Case "中央ML"
-                            datf(3) = str_to_float(wv)
+                            datf(3) = str_to_float(value)
                         Case "端部ld"
-                            datf(6) = str_to_float(wv)
+                            datf(6) = str_to_float(value)
 
                         ' All four main-bar entries pass the same dati(16), and the file stores it
                         ' once. The 11 is the number of bar_d_c entries.
                         Case "端部上端主筋"
-                            get_bar_data1(wv, bar_d_c, 11, dati(0), dati(1), dati(16))
+                            get_bar_data1(value, bar_d_c, 11, dati(0), dati(1), dati(16))
                         Case "端部下端主筋"
-                            get_bar_data1(wv, bar_d_c, 11, dati(2), dati(3), dati(16))
+                            get_bar_data1(value, bar_d_c, 11, dati(2), dati(3), dati(16))
                         Case "中央上端主筋"
-                            get_bar_data1(wv, bar_d_c, 11, dati(6), dati(7), dati(16))
+                            get_bar_data1(value, bar_d_c, 11, dati(6), dati(7), dati(16))
                         Case "中央下端主筋"
-                            get_bar_data1(wv, bar_d_c, 11, dati(8), dati(9), dati(16))
+                            get_bar_data1(value, bar_d_c, 11, dati(8), dati(9), dati(16))
 
                         ' Both stirrup entries share dati(17) in the same way.
                         Case "端部ST"
-                            get_bar_data2(wv, bar_d_c, 11, dati(4), dati(17), dati(5))
+                            get_bar_data2(value, bar_d_c, 11, dati(4), dati(17), dati(5))
                         Case "中央ST"
-                            get_bar_data2(wv, bar_d_c, 11, dati(10), dati(17), dati(11))
+                            get_bar_data2(value, bar_d_c, 11, dati(10), dati(17), dati(11))
                         Case "コンクリート材料"
-                            get_concrete_data(wv, dati(15), datf(10))
+                            get_concrete_data(value, dati(15), datf(10))
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then
                     If reader.Name = "Record" Then

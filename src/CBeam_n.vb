@@ -57,10 +57,9 @@ Public Class CBeam_n
     ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati() As Integer, _
     ByRef opt() As Integer, ByRef resf() As Single, ByRef resi() As Integer, _
     ByRef title As String, ByRef reader As XmlTextReader) As Integer
-        Dim curr_name As String, wv As String
+        Dim curr_name As String, value As String
         Dim place As String, PlaceID As Integer
         Dim i As Integer, sizes(7) As Single, shape As Integer, size_count As Integer
-        Dim fhead(5) As Single
 
         Try
             ' -1 means outside any Place element, and position-dependent tags are then ignored.
@@ -95,28 +94,28 @@ Public Class CBeam_n
                             End Select
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.Text Then
-                    wv = reader.Value
+                    value = reader.Value
                     Select Case curr_name
                         Case "Name"
-                            title = wv
+                            title = value
                         Case "L"
-                            datf1(0) = str_to_float(wv)
+                            datf1(0) = str_to_float(value)
                         Case "継手長-左"
-                            datf1(1) = str_to_float(wv)
+                            datf1(1) = str_to_float(value)
                         Case "継手長-右"
-                            datf1(2) = str_to_float(wv)
+                            datf1(2) = str_to_float(value)
                         Case "ウェブの有効率-端部"
                             ' The web ratios go to datf1(14) and datf1(15), which default to 1.
-                            datf1(14) = str_to_float(wv)
+                            datf1(14) = str_to_float(value)
                         Case "ウェブの有効率-継手部"
-                            datf1(15) = str_to_float(wv)
+                            datf1(15) = str_to_float(value)
                         Case "継手部の断面欠損"
-                            opt(4) = get_list_index(wv, blt_c, 4)
+                            opt(4) = get_list_index(value, blt_c, 4)
                         Case "軸力"
-                            datf1(17) = str_to_float(wv)
+                            datf1(17) = str_to_float(value)
                         Case "部材"
                             If PlaceID <> -1 Then
-                                get_stl_memb(wv, shape, size_count, sizes, 0)
+                                get_stl_memb(value, shape, size_count, sizes, 0)
                                 ' dati(0..2) hold the shape index and dati(3..5) hold size_count,
                                 ' one per place: left end, centre, right end.
                                 dati(PlaceID + 3) = size_count
@@ -134,24 +133,24 @@ Public Class CBeam_n
                             End If
                         Case "ML"
                             If PlaceID <> -1 Then
-                                datf1(6 + PlaceID) = str_to_float(wv)
+                                datf1(6 + PlaceID) = str_to_float(value)
                             End If
                         Case "ME"
                             ' ME and QL exist only for the two ends, so a centre value is ignored.
                             If PlaceID = 0 Then
-                                datf1(9) = str_to_float(wv)
+                                datf1(9) = str_to_float(value)
                             ElseIf PlaceID = 2 Then
-                                datf1(10) = str_to_float(wv)
+                                datf1(10) = str_to_float(value)
                             End If
                         Case "QL"
                             If PlaceID = 0 Then
-                                datf1(11) = str_to_float(wv)
+                                datf1(11) = str_to_float(value)
                             ElseIf PlaceID = 2 Then
-                                datf1(12) = str_to_float(wv)
+                                datf1(12) = str_to_float(value)
                             End If
                         Case "lb"
                             If PlaceID <> -1 Then
-                                datf1(3 + PlaceID) = str_to_float(wv)
+                                datf1(3 + PlaceID) = str_to_float(value)
                             End If
                     End Select
                 ElseIf reader.NodeType = XmlNodeType.EndElement Then

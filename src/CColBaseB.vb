@@ -72,7 +72,7 @@ Public Class CColBaseB
     Private Function col_201(ByRef datf1() As Single, ByRef datf2(,) As Single, ByRef dati1() As Integer, ByRef dati2() As Integer, ByRef resf(,) As Single, ByRef opt() As Integer, ByRef ud() As Integer, ByRef title As String, ByRef kei_mat() As Integer, ByRef reader As System.Xml.XmlTextReader) As Integer
 
         Dim i_dir As Integer
-        Dim bar_d As Integer, itm As String, point As Integer, m_no As Integer, itm_str As String
+        Dim bar_d As Integer, tagname As String, point As Integer, m_no As Integer, value As String
         Dim work As String
         Dim mem_no() As Integer
         Dim p_dat(7) As Single
@@ -92,8 +92,8 @@ Public Class CColBaseB
             Do While (reader.Read())
                 Select Case reader.NodeType
                     Case XmlNodeType.Element
-                        itm = reader.Name
-                        Select Case itm
+                        tagname = reader.Name
+                        Select Case tagname
                             Case "Place"
                                 work = GetStrAttr(reader, "Name")
                                 If work = "X" Then
@@ -121,23 +121,23 @@ Public Class CColBaseB
                     Case XmlNodeType.Text
                         ' Text is matched against the name of the last start element, so an
                         ' element with no text leaves its default.
-                        itm_str = reader.Value
-                        Select Case itm
+                        value = reader.Value
+                        Select Case tagname
                             Case "Name"
-                                title = itm_str
+                                title = value
                             Case "B"
                                 ' datf1 holds 14 entries per direction: B of Y goes to datf1(14),
                                 ' and NL of Y to datf1(17).
-                                If i_dir <> -1 Then datf1(i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(i_dir * Dn1) = str_to_float(value)
                             Case "D"
-                                If i_dir <> -1 Then datf1(i_dir * Dn1 + 1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(i_dir * Dn1 + 1) = str_to_float(value)
                             Case "主筋"
-                                If i_dir <> -1 Then get_bar_data1(itm_str, bar_d_c, 10, dati1(i_dir * Sn1), bar_d, opt(6))
+                                If i_dir <> -1 Then get_bar_data1(value, bar_d_c, 10, dati1(i_dir * Sn1), bar_d, opt(6))
                             Case "HOOP"
-                                If i_dir <> -1 Then get_bar_data2(itm_str, bar_d_c, 10, m_no, opt(7), dati1(i_dir * Sn1 + 2))
+                                If i_dir <> -1 Then get_bar_data2(value, bar_d_c, 10, m_no, opt(7), dati1(i_dir * Sn1 + 2))
                             Case "鉄骨"
-                                If i_dir <> -1 And itm_str <> "" Then
-                                    get_stl_memb(itm_str, m_no, bar_d, p_dat, 0)
+                                If i_dir <> -1 And value <> "" Then
+                                    get_stl_memb(value, m_no, bar_d, p_dat, 0)
                                     ' mem_no is still the ID attribute here. The shape is stored
                                     ' per direction only when that ID is below 6, after which
                                     ' mem_no becomes m_no, with 16 stored as 5.
@@ -166,40 +166,40 @@ Public Class CColBaseB
                                     End If
                                 End If
                             Case "NL"
-                                If i_dir <> -1 Then datf1(3 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(3 + i_dir * Dn1) = str_to_float(value)
                             Case "ML"
-                                If i_dir <> -1 Then datf1(5 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(5 + i_dir * Dn1) = str_to_float(value)
                             Case "QL"
-                                If i_dir <> -1 Then datf1(7 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(7 + i_dir * Dn1) = str_to_float(value)
                             Case "NE"
-                                If i_dir <> -1 Then datf1(4 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(4 + i_dir * Dn1) = str_to_float(value)
                             Case "ME"
-                                If i_dir <> -1 Then datf1(6 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(6 + i_dir * Dn1) = str_to_float(value)
                             Case "QE"
-                                If i_dir <> -1 Then datf1(8 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(8 + i_dir * Dn1) = str_to_float(value)
                             Case "Lf"
-                                If i_dir <> -1 Then datf1(13 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(13 + i_dir * Dn1) = str_to_float(value)
                             Case "h"
-                                If i_dir <> -1 Then datf1(11 + i_dir * Dn1) = str_to_float(itm_str)
+                                If i_dir <> -1 Then datf1(11 + i_dir * Dn1) = str_to_float(value)
                             Case "Bx"
                                 ' Bx, By and 埋込み長さ are taken regardless of Place or アンカーボルト.
-                                datf1(9) = str_to_float(itm_str)
+                                datf1(9) = str_to_float(value)
                             Case "By"
-                                datf1(23) = str_to_float(itm_str)
+                                datf1(23) = str_to_float(value)
                             Case "Ax"
-                                If p_exist = 1 Then datf1(10) = str_to_float(itm_str)
+                                If p_exist = 1 Then datf1(10) = str_to_float(value)
                             Case "Ay"
-                                If p_exist = 1 Then datf1(24) = str_to_float(itm_str)
+                                If p_exist = 1 Then datf1(24) = str_to_float(value)
                             Case "径"
-                                If p_exist = 1 Then opt(9) = str_to_int(itm_str, 0)
+                                If p_exist = 1 Then opt(9) = str_to_int(value, 0)
                             Case "本数-X"
-                                If p_exist = 1 Then dati1(1) = str_to_int(itm_str, 0)
+                                If p_exist = 1 Then dati1(1) = str_to_int(value, 0)
                             Case "本数-Y"
-                                If p_exist = 1 Then dati1(7) = str_to_int(itm_str, 0)
+                                If p_exist = 1 Then dati1(7) = str_to_int(value, 0)
                             Case "埋込み長さ"
-                                datf1(30) = str_to_float(itm_str)
+                                datf1(30) = str_to_float(value)
                             Case "コンクリート材料"
-                                get_concrete_data(itm_str, opt(8), datf1(28))
+                                get_concrete_data(value, opt(8), datf1(28))
 
                         End Select
                     Case XmlNodeType.EndElement

@@ -124,7 +124,7 @@ Public Class CPanel_s
 
         Dim ai As Integer
         Dim key As String
-        Dim sign As Integer
+        Dim part As Integer
         Dim stl_d As Integer
         Dim stl_m As Integer
         Dim t_value As String
@@ -132,9 +132,9 @@ Public Class CPanel_s
         Dim t_datf2(7) As Single
 
 
-        ' sign says which member is open: 0 left beam, 1 right beam, 2 lower column, 3 upper
+        ' part says which member is open: 0 left beam, 1 right beam, 2 lower column, 3 upper
         ' column, -1 none or ignored.
-        sign = -1
+        part = -1
 
         Try
 
@@ -143,31 +143,31 @@ Public Class CPanel_s
                     key = reader.Name
                     Select Case key
                         Case "左の梁"
-                            sign = 0
+                            part = 0
                             ' A Status of 0 disables the member, so its text below is skipped and
                             ' its opt flag stays 0.
                             If GetIntAttr(reader, "Status") = 0 Then
-                                sign = -1
+                                part = -1
                             End If
                         Case "右の梁"
-                            sign = 1
+                            part = 1
                             If GetIntAttr(reader, "Status") = 0 Then
-                                sign = -1
+                                part = -1
                             End If
                         Case "下の柱"
                             ' The lower column has no Status check and is always read.
-                            sign = 2
+                            part = 2
                         Case "上の柱"
-                            sign = 3
+                            part = 3
                             If GetIntAttr(reader, "Status") = 0 Then
-                                sign = -1
+                                part = -1
                             End If
                         Case "鉄骨材料"
                             ' Both beams share dati(0) and both columns share dati(1), so the
                             ' member read later overwrites the earlier code.
-                            If sign = 0 Or sign = 1 Then
+                            If part = 0 Or part = 1 Then
                                 dati(0) = GetIntAttr(reader, "ID")
-                            ElseIf sign = 2 Or sign = 3 Then
+                            ElseIf part = 2 Or part = 3 Then
                                 dati(1) = GetIntAttr(reader, "ID")
                             End If
                     End Select
@@ -175,17 +175,17 @@ Public Class CPanel_s
                 ElseIf reader.NodeType = Xml.XmlNodeType.Text Then
                     t_value = reader.Value
                     ' key is the name of the last element opened. Text is matched to it and,
-                    ' through sign, to the enclosing member.
+                    ' through part, to the enclosing member.
                     Select Case key
                         Case "Name"
                             title = t_value
                         Case "部材"
-                            If sign <> -1 Then
+                            If part <> -1 Then
                                 Call get_stl_memb(t_value, stl_d, stl_m, t_datf2, 1)
 
                                 ' Beams take the first five returned values and columns the first
                                 ' four, into datf2 slots 0-4, 5-9, 10-13 and 14-17.
-                                If sign = 0 Then
+                                If part = 0 Then
 
                                     For ai = 0 To 4
                                         datf2(ai) = t_datf2(ai)
@@ -193,7 +193,7 @@ Public Class CPanel_s
                                     'option
                                     opt(0) = 1
 
-                                ElseIf sign = 1 Then
+                                ElseIf part = 1 Then
 
                                     For ai = 0 To 4
                                         datf2(5 + ai) = t_datf2(ai)
@@ -201,7 +201,7 @@ Public Class CPanel_s
                                     'option
                                     opt(1) = 1
 
-                                ElseIf sign = 2 Then
+                                ElseIf part = 2 Then
 
                                     For ai = 0 To 3
                                         datf2(10 + ai) = t_datf2(ai)
@@ -209,7 +209,7 @@ Public Class CPanel_s
                                     'option
                                     opt(2) = 1
 
-                                ElseIf sign = 3 Then
+                                ElseIf part = 3 Then
 
                                     For ai = 0 To 3
                                         datf2(14 + ai) = t_datf2(ai)
@@ -223,15 +223,15 @@ Public Class CPanel_s
                         Case "NL"
                             ' Only columns keep NL and NE: the lower column fills datf1(0) and
                             ' (1), the upper column (2) and (3).
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(0) = str_to_float(t_value)
-                            ElseIf sign = 3 Then
+                            ElseIf part = 3 Then
                                 datf1(2) = str_to_float(t_value)
                             End If
                         Case "NE"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(1) = str_to_float(t_value)
-                            ElseIf sign = 3 Then
+                            ElseIf part = 3 Then
                                 datf1(3) = str_to_float(t_value)
                             End If
 
@@ -240,9 +240,9 @@ Public Class CPanel_s
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then
                     Select Case reader.Name
                         Case "左の梁", "右の梁", "下の柱", "上の柱"
-                            ' Closing a member clears sign, so later text such as Name is not
+                            ' Closing a member clears part, so later text such as Name is not
                             ' taken as member data.
-                            sign = -1
+                            part = -1
                         Case "Record"
                             panel_s_201 = 1
                             Exit Function
@@ -464,12 +464,12 @@ Public Class CPanelSR
         Dim key As String
         Dim stl_d As Integer
         Dim stl_m As Integer
-        Dim sign As Integer
+        Dim part As Integer
         Dim t_float(7) As Single
         Dim t_value As String
 
-        ' sign is 1 inside a column element, 2 inside a beam element, and 0 otherwise.
-        sign = 0
+        ' part is 1 inside a column element, 2 inside a beam element, and 0 otherwise.
+        part = 0
         Try
 
             While reader.Read()
@@ -482,9 +482,9 @@ Public Class CPanelSR
                             opt(1) = GetIntAttr(reader, "左の梁")
                             opt(2) = GetIntAttr(reader, "右の梁")
                         Case "柱"
-                            sign = 1
+                            part = 1
                         Case "梁"
-                            sign = 2
+                            part = 2
                             opt(6) = GetIntAttr(reader, "Status")
                     End Select
                     '
@@ -496,28 +496,28 @@ Public Class CPanelSR
                         ' Column B, D and dt go to datf1(0) to (2), and beam values go to (3) to
                         ' (5).
                         Case "B"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 datf1(0) = str_to_float(t_value)
-                            ElseIf sign = 2 Then
+                            ElseIf part = 2 Then
                                 datf1(3) = str_to_float(t_value)
                             End If
                         Case "D"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 datf1(1) = str_to_float(t_value)
-                            ElseIf sign = 2 Then
+                            ElseIf part = 2 Then
                                 datf1(4) = str_to_float(t_value)
                             End If
                         Case "dt"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 datf1(2) = str_to_float(t_value)
-                            ElseIf sign = 2 Then
+                            ElseIf part = 2 Then
                                 datf1(5) = str_to_float(t_value)
                             End If
                         Case "鉄骨"
                             ' get_stl_memb runs even when no member is open, but its results are
                             ' stored only under a column or beam.
                             Call get_stl_memb(t_value, stl_d, stl_m, t_float, 0)
-                            If sign = 1 Then
+                            If part = 1 Then
                                 dati2(2) = stl_m
                                 ' Any stl_d of 3 or more is stored as 3; for example, 5 becomes 3.
                                 If stl_d < 3 Then
@@ -528,7 +528,7 @@ Public Class CPanelSR
                                 For ai = 0 To 7
                                     datf2(0, ai) = t_float(ai)
                                 Next
-                            ElseIf sign = 2 Then
+                            ElseIf part = 2 Then
                                 dati2(3) = stl_m
                                 If stl_d < 3 Then
                                     dati2(1) = stl_d
@@ -540,15 +540,15 @@ Public Class CPanelSR
                                 Next
                             End If
                         Case "階高-上"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 datf1(10) = str_to_float(t_value)
                             End If
                         Case "階高-下"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 datf1(11) = str_to_float(t_value)
                             End If
                         Case "HOOP"
-                            If sign = 1 Then
+                            If part = 1 Then
                                 ' dati1(0) starts at 150 from panel_init and keeps that value when
                                 ' no column HOOP text is read.
                                 Call get_bar_data2(t_value, bar_d_c, 10, stl_d, opt(4), dati1(0))
@@ -556,27 +556,27 @@ Public Class CPanelSR
                         Case "ML-左"
                             ' Left moments go to datf1(6), (8) and (15), and right ones to (7),
                             ' (9) and (16). Only beam text is taken.
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(6) = str_to_float(t_value)
                             End If
                         Case "ME-左"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(8) = str_to_float(t_value)
                             End If
                         Case "Mm-左"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(15) = str_to_float(t_value)
                             End If
                         Case "ML-右"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(7) = str_to_float(t_value)
                             End If
                         Case "ME-右"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(9) = str_to_float(t_value)
                             End If
                         Case "Mm-右"
-                            If sign = 2 Then
+                            If part = 2 Then
                                 datf1(16) = str_to_float(t_value)
                             End If
                         Case "コンクリート材料"
@@ -588,9 +588,9 @@ Public Class CPanelSR
                 ElseIf reader.NodeType = Xml.XmlNodeType.EndElement Then
                     Select Case reader.Name
                         Case "柱", "梁"
-                            ' Returning sign to 0 keeps later text from being taken as member
+                            ' Returning part to 0 keeps later text from being taken as member
                             ' data.
-                            sign = 0
+                            part = 0
                         Case "Record"
                             panel_201 = 1
                             Exit Function
